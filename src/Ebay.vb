@@ -337,7 +337,7 @@ Retry:
             If Position > 0 Then
 
                 EndDate = Left(EndDate, Position - 1)
-                RetrieveEbayAuction.Closes = RetrieveEbayAuction.Closes.AddHours(TimeZoneOffset())
+                RetrieveEbayAuction.Closes = CDate(EndDate).AddHours(TimeZoneOffset())
 
             End If
 
