@@ -264,7 +264,7 @@ Public Class StandInServer
         For Each Item As Listing In All.Skip((PageNumber - 1) * PerPage).Take(PerPage)
             Dim Title As String = HttpUtility.HtmlEncode(Item.Title)
             Html.Append("<table class=""li""><tr><td class=""pic""><img src=""http://thumbs.ebaystatic.com/pict/" & Item.ItemNumber & ".jpg"" alt=""Item image""></td>")
-            Html.Append("<td class=""dtl""><a href=""http://cgi.ebay.com/ws/eBayISAPI.dll?ViewItem&item=" & Item.ItemNumber & "&hash=item" & Convert.ToInt64(Item.ItemNumber).ToString("x") & """ class=""vip"" title=""" & Title & """>" & Title & "</a>")
+            Html.Append("<td class=""dtl""><a href=""http://cgi.ebay.com/ws/eBayISAPI.dll?ViewItem&item=" & Item.ItemNumber & "&hash=item" & Convert.ToInt64(Item.ItemNumber).ToString("x") & """ class=""vip"" title='" & Title & "'>" & Title & "</a>")
             Html.Append(" <span class=""lbl"">Seller user id:</span> <span class=""sel"">" & Item.Seller & "</span> <span class=""lbl"">Feedback:</span><span class=""fb"">" & Item.Feedback & "|" & Item.FeedbackPercent & "%</span></td></tr>")
             Html.Append("<tr><td class='prc'><div class=""g-b"">$" & Item.Price.ToString("0.00", Invariant) & "</div></td>")
             Html.Append("<td class=""fmt""><div class=""bin"">" & If(Item.BuyItNow, "Buy It Now", Item.Bids & " bids") & "</div></td>")

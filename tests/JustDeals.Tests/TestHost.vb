@@ -106,6 +106,59 @@ Public Module TestHost
             End Sub)
     End Sub
 
+    ''' <summary>
+    ''' A new settings file with the defaults and a new stand-in server with its own data, the
+    ''' window showing the one default tab.
+    ''' </summary>
+    Public Sub Fresh()
+        Started()
+        Server = New EbayStandIn.StandInServer(Folder & "StandInData.txt")
+        ServerPort = Server.Start(0)
+        Run(Sub()
+                File.Delete(Folder & "JustDeals.xml")
+                For Each Name As String In {"Auctions", "Cookies"}
+                    If Directory.Exists(Folder & Name) Then Directory.Delete(Folder & Name, True)
+                Next
+                Directory.CreateDirectory(Folder & "Auctions")
+                OpenDatabase()
+                Settings("UseProxyServer") = True
+                Settings("ProxyAddress") = "127.0.0.1"
+                Settings("ProxyPort") = ServerPort.ToString()
+                fMain.lstSearches.Items.Clear()
+                SelectedTab = "Auctions"
+                ShowTabs()
+                ShowColumns()
+                LoadGrid()
+            End Sub)
+    End Sub
+
+    ''' <summary>Adds a search as Import Keywords does; Change may set its other columns.</summary>
+    Public Function NewSearch(ByVal Keyword As String, Optional ByVal Change As Action(Of DataRow) = Nothing) As String
+        Dim Key As String = AddSearch(Keyword)
+        If Change IsNot Nothing Then Change(SearchRow(Key))
+        LoadGrid()
+        Return Key
+    End Function
+
+    ''' <summary>Runs one search as the Search menu does.</summary>
+    Public Sub SearchNow(ByVal Key As String)
+        SetSearchingAuctions(True)
+        Search(Key)
+        SetSearchingAuctions(False)
+    End Sub
+
+    Public Function ResultsOf(ByVal Key As String) As List(Of DataRow)
+        Return JustDealsDataset.Tables("Results").Rows.Cast(Of DataRow).Where(Function(r) r("SearchKey") = Key).ToList()
+    End Function
+
+    Public Function SearchRow(ByVal Key As String) As DataRow
+        Return JustDealsDataset.Tables("Searches").Rows(SeekRecord("Searches", "Key", Key))
+    End Function
+
+    Public Function LogText() As String
+        Return String.Join(vbLf, fMain.lstLog.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(1).Text))
+    End Function
+
     Public Function Settings() As DataRow
         Return JustDealsDataset.Tables("Settings").Rows(0)
     End Function
