@@ -3,7 +3,7 @@
 # 127.0.0.1:8080 in the background and runs the program (under xvfb-run when there is no DISPLAY).
 set -u
 cd "$(dirname "$0")"
-dotnet build JustDeals.slnx -nologo -v q || exit 1
+dotnet build JustDeals.slnx -nologo -v q -clp:ErrorsOnly || exit 1
 mono stubs/RegionalSettings/bin/Debug/net48/RegionalSettings.exe || exit 1
 mono stubs/EbayStandIn/bin/Debug/net48/EbayStandIn.exe 8080 &
 server=$!

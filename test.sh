@@ -9,7 +9,7 @@ command -v xvfb-run >/dev/null || need="$need xvfb xauth"
 if [ -n "$need" ]; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need >/dev/null || exit 1
 fi
-dotnet build JustDeals.slnx -nologo -v q || exit 1
+dotnet build JustDeals.slnx -nologo -v q -clp:ErrorsOnly || exit 1
 mono stubs/RegionalSettings/bin/Debug/net48/RegionalSettings.exe || exit 1
 cd tests/JustDeals.Tests/bin/Debug/net48 || exit 1
 MONO_IOMAP=all timeout 1800 xvfb-run -a mono xunit.console.exe JustDeals.Tests.dll -noappdomain 2>&1 | tee test-run.log
