@@ -51,8 +51,8 @@ Public Module TestHost
     ''' On the UI thread, before a call that opens a window: answers the first open form that
     ''' Match picks, from a timer that runs inside that window's own message loop.
     ''' </summary>
-    Public Sub WhenShown(ByVal Match As Func(Of Form, Boolean), ByVal Answer As Action(Of Form))
-        Dim Poll As New Windows.Forms.Timer With {.Interval = 100}
+    Public Sub WhenShown(ByVal Match As Func(Of Form, Boolean), ByVal Answer As Action(Of Form), Optional ByVal Interval As Integer = 100)
+        Dim Poll As New Windows.Forms.Timer With {.Interval = Interval}
         AddHandler Poll.Tick, Sub()
                                   For Each Open As Form In Application.OpenForms.Cast(Of Form)().ToList()
                                       If Match(Open) Then

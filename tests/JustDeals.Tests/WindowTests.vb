@@ -147,7 +147,7 @@ Public Class WindowTests
 
                 NewSearch("Canon EOS 40D")
                 Dim Second As String = NewSearch("Nikon D300")
-                WhenShown(Function(f) SearchingAuctions, Sub(f) fMain.CancelSearchesToolStripMenuItem.PerformClick())
+                WhenShown(Function(f) SearchingAuctions, Sub(f) fMain.CancelSearchesToolStripMenuItem.PerformClick(), 1)
                 fMain.ToolStripButtonSearchAll.PerformClick()
                 Assert.False(SearchingAuctions)
                 Assert.Empty(ResultsOf(Second))
