@@ -7,6 +7,10 @@ Public Class cDummy
 
     Protected Overrides Sub SetVisibleCore(ByVal value As Boolean)
         MyBase.SetVisibleCore(False)
-        Application.Exit()
+        If value And Not IsHandleCreated Then
+            ' Closing once the message loop runs ends that loop, and with it the program.
+            CreateHandle()
+            BeginInvoke(New MethodInvoker(AddressOf Close))
+        End If
     End Sub
 End Class
