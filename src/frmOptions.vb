@@ -58,7 +58,7 @@ Public Class frmOptions
         lstUsers.FullRowSelect = True
         lstUsers.Columns.Add("eBay account", 200)
         lstUsers.Columns.Add("Adult login", 90)
-        lstUsers.SetBounds(8, 8, 320, 150)
+        lstUsers.SetBounds(8, 8, 250, 150)
         For Each User As DataRow In JustDealsDataset.Tables("Users").Rows
             lstUsers.Items.Add(New ListViewItem({CStr(User("UserID")), CStr(User("AdultLogin"))}) With {.Tag = User})
         Next
@@ -75,6 +75,8 @@ Public Class frmOptions
         btnOK.Text = "OK"
         btnCancel.SetBounds(545, 132, 85, 26)
         btnCancel.Text = "Cancel"
+        UsersPanel.Controls.Add(New Label With {.Text = "User ID:", .Bounds = New Rectangle(266, 11, 70, 20)})
+        UsersPanel.Controls.Add(New Label With {.Text = "Password:", .Bounds = New Rectangle(266, 39, 70, 20)})
         UsersPanel.Controls.AddRange(New Control() {lstUsers, txtUserID, txtPassword, chkAdultLogin, btnAddUser, btnRemoveUser, btnOK, btnCancel})
 
         Controls.Add(SettingsPanel)

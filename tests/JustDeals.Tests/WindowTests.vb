@@ -220,4 +220,29 @@ Public Class WindowTests
         Assert.Contains("From: ""Deal Watcher"" <me@example.com>", Mail.Messages(0))
     End Sub
 
+    <Fact>
+    Public Sub NewTabClearLogAndBusyTimerCommands()
+        Fresh()
+        Run(Sub()
+                WhenShown(Function(f) f IsNot fMain AndAlso f.Controls.OfType(Of TextBox).Any(),
+                          Sub(Box)
+                              Box.Controls.OfType(Of TextBox).First().Text = "Lenses"
+                              Box.Controls.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "OK").PerformClick()
+                          End Sub)
+                fMain.NewTabToolStripMenuItem.PerformClick()
+                Assert.Equal({"Auctions", "Lenses"}, fMain.Tabs.TabPages.Cast(Of TabPage).Select(Function(t) t.Text.Trim()).ToArray())
+                Assert.Equal("Lenses", fMain.SearchToolStripMenuItem1.DropDownItems(5).Text)
+
+                fMain.ClearLogToolStripMenuItem.PerformClick()
+                Assert.Equal("JustDeals 2.2.52 has started.", LogText())
+
+                SetBusy(True)
+                Assert.True(fMain.tmrBusy.Enabled)
+                SetBusy(False)
+                GetType(Timer).GetMethod("OnTick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(fMain.tmrBusy, {EventArgs.Empty})
+                Assert.False(fMain.tmrBusy.Enabled)
+                Assert.Same(fMain.Icon, fMain.appIcon.Icon)
+            End Sub)
+    End Sub
+
 End Class
