@@ -99,11 +99,14 @@ Public Module TestHost
                     StartLogLines = fMain.lstLog.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(1).Text).ToList()
                 End Sub)
         End If
-        Run(Sub()
-                Settings("UseProxyServer") = True
-                Settings("ProxyAddress") = "127.0.0.1"
-                Settings("ProxyPort") = ServerPort.ToString()
-            End Sub)
+        Run(AddressOf PointAtServer)
+    End Sub
+
+    ''' <summary>On the UI thread: the program's proxy setting names the stand-in server.</summary>
+    Private Sub PointAtServer()
+        Settings("UseProxyServer") = True
+        Settings("ProxyAddress") = "127.0.0.1"
+        Settings("ProxyPort") = ServerPort.ToString()
     End Sub
 
     ''' <summary>
@@ -121,9 +124,7 @@ Public Module TestHost
                 Next
                 Directory.CreateDirectory(Folder & "Auctions")
                 OpenDatabase()
-                Settings("UseProxyServer") = True
-                Settings("ProxyAddress") = "127.0.0.1"
-                Settings("ProxyPort") = ServerPort.ToString()
+                PointAtServer()
                 fMain.lstSearches.Items.Clear()
                 SelectedTab = "Auctions"
                 ShowTabs()
