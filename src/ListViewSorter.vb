@@ -1,5 +1,6 @@
 ''' <summary>
-''' Orders ListView items by the text of one column, ascending or descending.
+''' Orders ListView items by one column, ascending or descending: as numbers where both cells are
+''' numbers, otherwise by their text.
 ''' </summary>
 Public Class ListViewSorter
     Implements IComparer
@@ -8,7 +9,14 @@ Public Class ListViewSorter
     Public Order As SortOrder = SortOrder.Ascending
 
     Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
-        Dim Result As Integer = String.Compare(CType(x, ListViewItem).SubItems(Column).Text, CType(y, ListViewItem).SubItems(Column).Text, StringComparison.CurrentCultureIgnoreCase)
+        Dim First As String = CType(x, ListViewItem).SubItems(Column).Text
+        Dim Second As String = CType(y, ListViewItem).SubItems(Column).Text
+        Dim Result As Integer
+        If IsNumeric(First) And IsNumeric(Second) Then
+            Result = CDbl(First).CompareTo(CDbl(Second))
+        Else
+            Result = String.Compare(First, Second, StringComparison.CurrentCultureIgnoreCase)
+        End If
         If Order = SortOrder.Descending Then Return -Result
         Return Result
     End Function

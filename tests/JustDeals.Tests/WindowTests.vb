@@ -121,6 +121,13 @@ Public Class WindowTests
                 Assert.Equal({"Brass telescope", "Canon EOS 40D", "Canon EOS 40D"}, fMain.lstSearches.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(1).Text).ToArray())
                 Click.Invoke(fMain.lstSearches, {New ColumnClickEventArgs(1)})
                 Assert.Equal("Brass telescope", fMain.lstSearches.Items(2).SubItems(1).Text)
+                Dim Prices As String() = {"331.50", "399.00", "49.99"}
+                For I As Integer = 0 To 2
+                    JustDealsDataset.Tables("Searches").Rows(I)("LowestPrice") = Prices(I)
+                Next
+                LoadGrid()
+                Click.Invoke(fMain.lstSearches, {New ColumnClickEventArgs(2)})
+                Assert.Equal({"49.99", "331.50", "399.00"}, fMain.lstSearches.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(2).Text).ToArray())
 
                 For Each Item As ListViewItem In fMain.lstSearches.Items
                     Item.Selected = Item.Tag = Camera
@@ -242,6 +249,21 @@ Public Class WindowTests
                 GetType(Timer).GetMethod("OnTick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(fMain.tmrBusy, {EventArgs.Empty})
                 Assert.False(fMain.tmrBusy.Enabled)
                 Assert.Same(fMain.Icon, fMain.appIcon.Icon)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ShowInNotepadWritesTheLogWithoutColourMarks()
+        Fresh()
+        Run(Sub()
+                fMain.ClearLogToolStripMenuItem.PerformClick()
+                Log.StatusLog("Shown in Notepad", cLog.colorWarning)
+                File.Delete(Folder & "ShowLog.txt")
+                fMain.ShowLogToolStripMenuItem.PerformClick()
+                Dim Shown As String = File.ReadAllText(Folder & "ShowLog.txt")
+                For Each Item As ListViewItem In fMain.lstLog.Items
+                    Assert.Contains(Item.SubItems(0).Text & "   " & Item.SubItems(1).Text & Environment.NewLine, Shown)
+                Next
             End Sub)
     End Sub
 
