@@ -258,13 +258,30 @@ Public Class WindowTests
         Run(Sub()
                 fMain.ClearLogToolStripMenuItem.PerformClick()
                 Log.StatusLog("Shown in Notepad", cLog.colorWarning)
+                Log.StatusLog("3 new auctions were found.", cLog.colorInformation)
                 File.Delete(Folder & "ShowLog.txt")
                 fMain.ShowLogToolStripMenuItem.PerformClick()
-                Dim Shown As String = File.ReadAllText(Folder & "ShowLog.txt")
-                For Each Item As ListViewItem In fMain.lstLog.Items
-                    Assert.Contains(Item.SubItems(0).Text & "   " & Item.SubItems(1).Text & Environment.NewLine, Shown)
-                Next
+                AssertHoldsTheLogLines(File.ReadAllText(Folder & "ShowLog.txt"))
             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub CopyToClipboardCopiesTheLogWithoutColourMarks()
+        Fresh()
+        Run(Sub()
+                fMain.ClearLogToolStripMenuItem.PerformClick()
+                Log.StatusLog("1 new auction was found.", cLog.colorInformation)
+                Clipboard.Clear()
+                fMain.CopyLogToolStripMenuItem.PerformClick()
+                AssertHoldsTheLogLines(Clipboard.GetText())
+            End Sub)
+    End Sub
+
+    Private Sub AssertHoldsTheLogLines(ByVal Text As String)
+        Assert.DoesNotContain("|", Text)
+        For Each Item As ListViewItem In fMain.lstLog.Items
+            Assert.Contains(Item.SubItems(0).Text & "   " & Item.SubItems(1).Text & Environment.NewLine, Text)
+        Next
     End Sub
 
 End Class
