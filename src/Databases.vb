@@ -145,9 +145,9 @@ Module Databases
         ' program folder.
         If IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory & "JustDeals.xml") = True Then
 
-            ' ReadSchema takes the column types from the schema SaveDatabase embeds, so Boolean,
-            ' Integer and DateTime values come back typed instead of as text.
-            JustDealsDataset.ReadXml(AppDomain.CurrentDomain.BaseDirectory & "JustDeals.xml", XmlReadMode.ReadSchema)
+            ' The tables built above already hold the column types, so the schema SaveDatabase
+            ' embeds is skipped and Boolean, Integer and DateTime values come back typed.
+            JustDealsDataset.ReadXml(AppDomain.CurrentDomain.BaseDirectory & "JustDeals.xml", XmlReadMode.IgnoreSchema)
             CheckForNewFields()
 
         Else
@@ -516,7 +516,7 @@ Module Databases
 
         i = SeekRecord(Table, Field, Value)
         If i > -1 Then
-            JustDealsDataset.Tables(Table).Rows(i).Delete()
+            JustDealsDataset.Tables(Table).Rows.RemoveAt(i)
         End If
 
     End Sub

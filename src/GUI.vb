@@ -7,7 +7,7 @@ Module GUI
     Public ChangingTabs As Boolean
     Private TimeLeftColumn As Integer
 
-    Public Declare Function SetFocusAPI Lib "user32.dll" Alias "SetFocus" (ByVal hWnd As Long) As Long
+    Public Declare Function SetFocusAPI Lib "user32.dll" Alias "SetFocus" (ByVal hWnd As IntPtr) As IntPtr
 
 
     ''' <summary>
@@ -965,7 +965,7 @@ Module GUI
 
         fMain.mnuSearchesChangeTab.Enabled = Flag
         fMain.mnuSearchesResults.Enabled = Flag
-        fMain.mnuSearchesSearch.Enabled = Flag
+        fMain.mnuSearchesSearch.Enabled = Flag And fMain.SearchToolStripMenuItem1.Enabled
 
     End Sub
 

@@ -124,7 +124,10 @@ Public Class cLog
             txtFile.Close()
             binFile.Close()
         Catch e As Exception
-
+            Try
+                If binFile IsNot Nothing Then binFile.Dispose()
+            Catch
+            End Try
         End Try
     End Sub
 
@@ -247,19 +250,22 @@ Public Class cLog
         Loop While blnBusy
         blnBusy = True
 
-        Reader = System.IO.File.OpenText(System.AppDomain.CurrentDomain.BaseDirectory & "Log.txt")
-        WholeFile = Reader.ReadToEnd()
-        Reader.Close()
-        WholeFile = Replace(WholeFile, "|1" & Environment.NewLine, Environment.NewLine)
-        WholeFile = Replace(WholeFile, "|2" & Environment.NewLine, Environment.NewLine)
-        WholeFile = Replace(WholeFile, "|3" & Environment.NewLine, Environment.NewLine)
-        WholeFile = Replace(WholeFile, "|4" & Environment.NewLine, Environment.NewLine)
-        WholeFile = Replace(WholeFile, "|5" & Environment.NewLine, Environment.NewLine)
-        WholeFile = Replace(WholeFile, "|", "   ")
+        Try
+            Reader = System.IO.File.OpenText(System.AppDomain.CurrentDomain.BaseDirectory & "Log.txt")
+            WholeFile = Reader.ReadToEnd()
+            Reader.Close()
+            WholeFile = Replace(WholeFile, "|1" & Environment.NewLine, Environment.NewLine)
+            WholeFile = Replace(WholeFile, "|2" & Environment.NewLine, Environment.NewLine)
+            WholeFile = Replace(WholeFile, "|3" & Environment.NewLine, Environment.NewLine)
+            WholeFile = Replace(WholeFile, "|4" & Environment.NewLine, Environment.NewLine)
+            WholeFile = Replace(WholeFile, "|5" & Environment.NewLine, Environment.NewLine)
+            WholeFile = Replace(WholeFile, "|", "   ")
 
-        data.SetData(DataFormats.Text, WholeFile)
-        Clipboard.SetDataObject(data)
-        blnBusy = False
+            data.SetData(DataFormats.Text, WholeFile)
+            Clipboard.SetDataObject(data)
+        Finally
+            blnBusy = False
+        End Try
     End Sub
 
     Public Sub ShowInNotepad()
@@ -277,26 +283,29 @@ Public Class cLog
         Loop While blnBusy
         blnBusy = True
 
-        Reader = System.IO.File.OpenText(System.AppDomain.CurrentDomain.BaseDirectory & "Log.txt")
-        WholeFile = Reader.ReadToEnd()
-        Reader.Close()
-        WholeFile = Replace(WholeFile, "|1" & Environment.NewLine, Environment.NewLine)
-        WholeFile = Replace(WholeFile, "|2" & Environment.NewLine, Environment.NewLine)
-        WholeFile = Replace(WholeFile, "|3" & Environment.NewLine, Environment.NewLine)
-        WholeFile = Replace(WholeFile, "|4" & Environment.NewLine, Environment.NewLine)
-        WholeFile = Replace(WholeFile, "|5" & Environment.NewLine, Environment.NewLine)
-        WholeFile = Replace(WholeFile, "|", "   ")
+        Try
+            Reader = System.IO.File.OpenText(System.AppDomain.CurrentDomain.BaseDirectory & "Log.txt")
+            WholeFile = Reader.ReadToEnd()
+            Reader.Close()
+            WholeFile = Replace(WholeFile, "|1" & Environment.NewLine, Environment.NewLine)
+            WholeFile = Replace(WholeFile, "|2" & Environment.NewLine, Environment.NewLine)
+            WholeFile = Replace(WholeFile, "|3" & Environment.NewLine, Environment.NewLine)
+            WholeFile = Replace(WholeFile, "|4" & Environment.NewLine, Environment.NewLine)
+            WholeFile = Replace(WholeFile, "|5" & Environment.NewLine, Environment.NewLine)
+            WholeFile = Replace(WholeFile, "|", "   ")
 
-        If System.IO.File.Exists(System.AppDomain.CurrentDomain.BaseDirectory & "ShowLog.txt") Then
-            System.IO.File.Delete(System.AppDomain.CurrentDomain.BaseDirectory & "ShowLog.txt")
-        End If
-        binFile = New System.IO.FileStream(System.AppDomain.CurrentDomain.BaseDirectory & "ShowLog.txt", IO.FileMode.Create, IO.FileAccess.Write)
-        objWriter = New System.IO.StreamWriter(binFile)
+            If System.IO.File.Exists(System.AppDomain.CurrentDomain.BaseDirectory & "ShowLog.txt") Then
+                System.IO.File.Delete(System.AppDomain.CurrentDomain.BaseDirectory & "ShowLog.txt")
+            End If
+            binFile = New System.IO.FileStream(System.AppDomain.CurrentDomain.BaseDirectory & "ShowLog.txt", IO.FileMode.Create, IO.FileAccess.Write)
+            objWriter = New System.IO.StreamWriter(binFile)
 
-        objWriter.WriteLine(WholeFile)
-        objWriter.Close()
-        binFile.Close()
-        blnBusy = False
+            objWriter.WriteLine(WholeFile)
+            objWriter.Close()
+            binFile.Close()
+        Finally
+            blnBusy = False
+        End Try
 
         Call RunProgram(System.AppDomain.CurrentDomain.BaseDirectory & "ShowLog.txt")
     End Sub

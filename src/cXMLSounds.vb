@@ -66,7 +66,7 @@ Public Class cXMLSounds
   End Sub
   Sub Remove(ByVal Field As String, ByVal value As String)
     If Seek(Field, value) = False Then Exit Sub
-    ds.Tables(0).Rows(CurrentPosition).Delete()
+    ds.Tables(0).Rows.RemoveAt(CurrentPosition)
     Update()
   End Sub
 

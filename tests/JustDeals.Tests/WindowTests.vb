@@ -277,6 +277,20 @@ Public Class WindowTests
             End Sub)
     End Sub
 
+    <Fact>
+    Public Sub CopyOrShowOfAMissingLogFileLeavesTheLogFree()
+        Fresh()
+        Run(Sub()
+                File.Delete(Folder & "Log.txt")
+                Assert.ThrowsAny(Of IOException)(Sub() fMain.CopyLogToolStripMenuItem.PerformClick())
+                Assert.False(Log.Busy)
+                Assert.ThrowsAny(Of IOException)(Sub() fMain.ShowLogToolStripMenuItem.PerformClick())
+                Assert.False(Log.Busy)
+                Log.StatusLog("Logged after the failed copy", cLog.colorNormal)
+                Assert.Contains("Logged after the failed copy", File.ReadAllText(Folder & "Log.txt"))
+            End Sub)
+    End Sub
+
     Private Sub AssertHoldsTheLogLines(ByVal Text As String)
         Assert.DoesNotContain("|", Text)
         For Each Item As ListViewItem In fMain.lstLog.Items
