@@ -69,8 +69,8 @@ Module Ebay
         Dim Files() As String
         Dim File As String
 
-        If Directory.Exists(AppDomain.CurrentDomain.BaseDirectory & "Cookies\" & UserID) = True Then
-            Files = Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory & "Cookies\" & UserID, "*.*")
+        If Directory.Exists(AppDomain.CurrentDomain.BaseDirectory & "Cookies\" & MakeSafeFilename(UserID)) = True Then
+            Files = Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory & "Cookies\" & MakeSafeFilename(UserID), "*.*")
             For Each File In Files
                 System.IO.File.Delete(File)
             Next
@@ -187,6 +187,7 @@ Module Ebay
         Dim myExp As System.Exception
         Dim ctr As Integer
         Dim Count As Integer
+        Dim SignedIn As Boolean
 
         If Val(ItemNumber) = 0 Then
 
@@ -194,6 +195,8 @@ Module Ebay
             Return RetrieveEbayAuction
 
         End If
+
+        If Databases.JustDealsDataset.Tables("Users").Rows.Count > 0 Then UserID = CStr(Databases.JustDealsDataset.Tables("Users").Rows(0).Item("UserID"))
 
 Retry:
         HTML = OpenURL("http://cgi.ebay.com/ws/eBayISAPI.dll?ViewItem&item=" & ItemNumber, UserID)
@@ -242,7 +245,7 @@ Retry:
 
             RetrieveEbayAuction.Adult = True
 
-            If UserID = "" Then
+            If UserID = "" Or SignedIn Then
 
                 RetrieveEbayAuction.Valid = False
                 Exit Function
@@ -258,6 +261,7 @@ Retry:
                 End If
 
                 SignIn(UserID, False)
+                SignedIn = True
                 GoTo Retry
 
             End If
@@ -412,7 +416,7 @@ Retry:
 
                     EndDate = Mid(HTML, Position + 7, Position1 - Position - 7)
                     RetrieveEbayAuction.Seller = HttpUtility.HtmlDecode(EndDate)
-                    RetrieveEbayAuction.Seller = HttpUtility.UrlDecode(EndDate)
+                    RetrieveEbayAuction.Seller = HttpUtility.UrlDecode(RetrieveEbayAuction.Seller)
 
                 End If
 
@@ -424,7 +428,7 @@ Retry:
         '---------------
 
         RetrieveEbayAuction.Feedback = ""
-        Position = InStr(Position1, HTML, "userid=" & RetrieveEbayAuction.Seller)
+        Position = InStr(Math.Max(Position1, 1), HTML, "userid=" & RetrieveEbayAuction.Seller)
         If Position > 0 Then
 
             Position = InStr(Position, HTML, """>")
@@ -919,7 +923,7 @@ Retry:
 
             End If
 
-            If IsMyAccount(UserID) Then
+            If RetrieveEbayAuction.DutchBidders = "" And IsMyAccount(UserID) Then
 
                 CheckCookies(UserID)
 
@@ -1108,6 +1112,7 @@ Retry:
             Globals.Log.StatusLog("eBay has reported that your bid isn't valid.", LogType.Warning, -1)
             Globals.Log.StatusLog("The reason has been saved at Logs\" & FileName, LogType.Warning, -1)
             Globals.Log.StatusLog("", LogType.Normal, -1)
+            Return False
 
         End If
 

@@ -209,7 +209,7 @@ Module Utilities
 
                 hasNews = True
             End If
-        Loop While i <= UBound(lines)
+        Loop While i <= UBound(lines) AndAlso lines(i) <> ""
 
         'hasnews and news is current, Doitt!
         If Not hasNews Then Exit Sub

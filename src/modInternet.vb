@@ -54,7 +54,7 @@ Module modInternet
     Public Sub CheckCookies(UserID As String)
         If UserID = "Dutch" Then
             ' Dutch is special!
-        ElseIf File.Exists(AppDomain.CurrentDomain.BaseDirectory & "Cookies\" & UserID & "\ebay_com.xml") = False Then
+        ElseIf File.Exists(AppDomain.CurrentDomain.BaseDirectory & "Cookies\" & MakeSafeFilename(UserID) & "\ebay_com.xml") = False Then
             Ebay.SignIn(UserID, False)
         End If
     End Sub
@@ -194,12 +194,16 @@ Module modInternet
                     Continue Do
                 End If
             Else
-                ' CreateNew requires that OutFile does not exist yet.
-                Dim FS As FileStream = New FileStream(OutFile, IO.FileMode.CreateNew)
-                Dim BW As BinaryWriter = New BinaryWriter(FS)
-                BW.Write(abImageData)
-                BW.Close()
-                FS.Close()
+                ' CreateNew requires that OutFile does not exist yet. An existing file is kept and a
+                ' failed write is dropped, so the wait in DownloadFile still ends.
+                Try
+                    Dim FS As FileStream = New FileStream(OutFile, IO.FileMode.CreateNew)
+                    Dim BW As BinaryWriter = New BinaryWriter(FS)
+                    BW.Write(abImageData)
+                    BW.Close()
+                    FS.Close()
+                Catch
+                End Try
             End If
             Exit Do
         Loop

@@ -398,6 +398,9 @@ Module modJustDeals
         Log.StatusLog("The HTML has been saved at Logs\" & tempString, 3, -1)
         SetBusy(False)
         fMain.Cursor = Cursors.Arrow
+        fMain.mnuSearchesSearch.Enabled = True
+        fMain.ToolStripButtonResults.Enabled = True
+        fMain.ToolStripButtonSearchAll.Enabled = True
         Exit Sub
       End If
 
@@ -444,6 +447,9 @@ Module modJustDeals
                   Log.StatusLog("The HTML has been saved at Logs\" & tempString, 3, -1)
                   fMain.Cursor = Cursors.Arrow
                   SetBusy(False)
+                  fMain.mnuSearchesSearch.Enabled = True
+                  fMain.ToolStripButtonResults.Enabled = True
+                  fMain.ToolStripButtonSearchAll.Enabled = True
                   Exit Sub
                 End Try
               End If
@@ -584,7 +590,7 @@ Module modJustDeals
                     Feedback = Left(FeedbackPercent, PositionPeriod - 1)
                     FeedbackPercent = Mid(FeedbackPercent, PositionPeriod + 1)
                   End If
-                  tempString = Mid(HTML, Position, Position + 50)
+                  tempString = Mid(HTML, Position, 50)
                   PositionSlash = InStr(1, tempString, "<wbr>")
                   If PositionSlash > 0 Then
                     LastSlash = InStr(PositionSlash, tempString, " reviews")
@@ -621,8 +627,11 @@ Module modJustDeals
               If FoundNewAuctions Then
                 PositionPeriod = InStr(Position, HTML, "class=""bids")
                 PositionSlash = InStr(Position, HTML, "<div class=""bin"">")
-                If PositionPeriod < PositionSlash And PositionPeriod > 0 Then Position = PositionPeriod
-                If PositionSlash > Position Then Position = PositionSlash
+                If PositionPeriod < PositionSlash And PositionPeriod > 0 Then
+                  Position = PositionPeriod
+                ElseIf PositionSlash > Position Then
+                  Position = PositionSlash
+                End If
                 If Position > 0 Then
                   PositionPeriod = InStr(Position, HTML, "</td>")
                   If PositionPeriod > 0 Then
@@ -637,8 +646,11 @@ Module modJustDeals
               Else
                 PositionPeriod = InStr(Position, HTML, "class=""bids")
                 PositionSlash = InStr(Position, HTML, "class=""bin")
-                If PositionPeriod < PositionSlash And PositionPeriod > 0 Then Position = PositionPeriod
-                If PositionSlash > Position Then Position = PositionSlash
+                If PositionPeriod < PositionSlash And PositionPeriod > 0 Then
+                  Position = PositionPeriod
+                ElseIf PositionSlash > Position Then
+                  Position = PositionSlash
+                End If
                 If Position > 0 Then
                   PositionPeriod = InStr(Position, HTML, "</td>")
                   If PositionPeriod > 0 Then
@@ -659,6 +671,9 @@ Module modJustDeals
               Log.StatusLog("The HTML has been saved at Logs\" & tempString & " - " & URL, 3, -1)
               fMain.Cursor = Cursors.Arrow
               SetBusy(False)
+              fMain.mnuSearchesSearch.Enabled = True
+              fMain.ToolStripButtonResults.Enabled = True
+              fMain.ToolStripButtonSearchAll.Enabled = True
               Exit Sub
             End If
 
@@ -823,6 +838,9 @@ Module modJustDeals
                       Log.StatusLog("The HTML has been saved at Logs\" & tempString, 3, -1)
                       SetBusy(False)
                       fMain.Cursor = Cursors.Arrow
+                      fMain.mnuSearchesSearch.Enabled = True
+                      fMain.ToolStripButtonResults.Enabled = True
+                      fMain.ToolStripButtonSearchAll.Enabled = True
                       Exit Sub
                     End If
                   End If
@@ -1014,7 +1032,7 @@ Module modJustDeals
 
               LastSearch = "http://cgi." & GetServer() & "/ws/eBayISAPI.dll?ViewItem&item=" & ItemNumber
 
-              If Len(ItemNumber = 10) Then LastSearch = ItemURL
+              If Len(ItemNumber) = 10 Then LastSearch = ItemURL
 
               ' There are three forms of the message: paid shipping, free shipping ("0.00"), and
               ' unknown shipping.
@@ -1266,12 +1284,15 @@ Module modJustDeals
     If fd.FileName = "" Then Exit Sub
     fMain.Cursor = Cursors.WaitCursor
     txtFile = File.OpenText(fd.FileName)
-    Do While txtFile.Peek() > -1
-      Textline = txtFile.ReadLine()
-      If Not Textline = "" Then AddSearch(Textline)
-      Application.DoEvents()
-    Loop
-    txtFile.Close()
+    Try
+      Do While txtFile.Peek() > -1
+        Textline = txtFile.ReadLine()
+        If Not Textline = "" Then AddSearch(Textline)
+        Application.DoEvents()
+      Loop
+    Finally
+      txtFile.Close()
+    End Try
     LoadGrid()
     fMain.Cursor = Cursors.Default
   End Sub

@@ -25,6 +25,9 @@ Public Class Listing
     Public Category As String
     Public PayPal As Boolean
     Public Buyer As String
+    ''' <summary>In the mature audiences section: shown only to an adult-verified session.</summary>
+    Public Adult As Boolean
+    Public Quantity As Integer = 1
 End Class
 
 Public Class Account
@@ -176,6 +179,7 @@ Public Class StandInServer
         End If
         If Host.StartsWith("offer.") Then
             If Command = "BinConfirm" Then Return BinConfirm(User, Query("item"), Query("uiid"))
+            If Command = "ViewBidsLogin" Then Return BuyersHistory(User, Query("item"))
             If Command.StartsWith("ViewBids") Then Return ViewBids(Query("item"))
         End If
         If Host.StartsWith("my.") AndAlso User IsNot Nothing Then
@@ -183,7 +187,7 @@ Public Class StandInServer
                 String.Concat(FindAccount(User).Favourites.Select(Function(Name) "<tr><td class=""set_link""><a href=""http://shop.ebay.com/items/_W0?_nkw=" & HttpUtility.UrlEncode(Name) & """>" & HttpUtility.HtmlEncode(Name) & "</a></td></tr>")) &
                 "</table></body></html>")
         End If
-        If Host.StartsWith("cgi.") AndAlso Command = "ViewItem" Then Return ItemPage(FindListing(Query("item")))
+        If Host.StartsWith("cgi.") AndAlso Command = "ViewItem" Then Return ItemPage(FindListing(Query("item")), User)
         If Host.StartsWith("payments.") Then
             Dim Item As Listing = FindListing(Query("itemId"))
             If Item Is Nothing Then Return PlainPage("Shipping calculator")
@@ -267,7 +271,7 @@ Public Class StandInServer
             Html.Append("<td class=""dtl""><a href=""http://cgi.ebay.com/ws/eBayISAPI.dll?ViewItem&item=" & Item.ItemNumber & "&hash=item" & Convert.ToInt64(Item.ItemNumber).ToString("x") & """ class=""vip"" title='" & Title & "'>" & Title & "</a>")
             Html.Append(" <span class=""lbl"">Seller user id:</span> <span class=""sel"">" & Item.Seller & "</span> <span class=""lbl"">Feedback:</span><span class=""fb"">" & Item.Feedback & "|" & Item.FeedbackPercent & "%</span></td></tr>")
             Html.Append("<tr><td class='prc'><div class=""g-b"">$" & Item.Price.ToString("0.00", Invariant) & "</div></td>")
-            Html.Append("<td class=""fmt""><div class=""bin"">" & If(Item.BuyItNow, "Buy It Now", Item.Bids & " bids") & "</div></td>")
+            Html.Append("<td class=""fmt""><div class=""" & If(Item.BuyItNow, "bin"">Buy It Now", "bids"">" & Item.Bids & " bids") & "</div></td>")
             Html.Append("<td class=""ship"">" & If(Item.Shipping Is Nothing, "Free shipping", "+$" & Item.Shipping & " shipping") & "</td>")
             Html.Append("<td class=""time""><span timeMs=""" & CLng((Item.Ends - New DateTime(1970, 1, 1)).TotalMilliseconds) & """>" & CInt((Item.Ends - DateTime.UtcNow).TotalHours) & "h</span></td></tr></table>")
         Next
@@ -316,12 +320,25 @@ Public Class StandInServer
         Return Page(Html.Append("</table></body></html>").ToString())
     End Function
 
-    Private Function ItemPage(ByVal Item As Listing) As Response
+    ''' <summary>The buyers of a listing, shown to its signed-in seller.</summary>
+    Private Function BuyersHistory(ByVal User As String, ByVal ItemNumber As String) As Response
+        Dim Item As Listing = FindListing(ItemNumber)
+        If Item Is Nothing OrElse Not String.Equals(User, Item.Seller, StringComparison.OrdinalIgnoreCase) Then Return PlainPage("Sign in")
+        Dim Html As New StringBuilder("<html><body><table><tr><td>Buyers history</td></tr>")
+        If Item.Buyer IsNot Nothing Then
+            Html.Append("<tr><td><a href=""http://feedback.ebay.com/ws/eBayISAPI.dll?ViewFeedback&amp;userid=" & Item.Buyer & """>" & Item.Buyer & "</a></td></tr>")
+        End If
+        Return Page(Html.Append("</table></body></html>").ToString())
+    End Function
+
+    Private Function ItemPage(ByVal Item As Listing, ByVal User As String) As Response
         If Item Is Nothing Then Return Page("<html><head><title>eBay: Invalid item</title></head><body><h2>Invalid Item</h2></body></html>")
+        If Item.Adult AndAlso (User Is Nothing OrElse Not FindAccount(User).AdultVerified) Then Return PlainPage("<b>Adult login</b>")
         Dim Seller As String = HttpUtility.UrlEncode(Item.Seller)
         Dim Html As New StringBuilder
         Html.Append("<html><head><title>eBay: " & HttpUtility.HtmlEncode(Item.Title) & " (item " & Item.ItemNumber & " end time " & PacificTime(Item.Ends) & ")</title></head><body>")
         Html.Append("<table><tr><td>Start time:" & vbCr & "</td><td>" & PacificTime(Item.Ends.AddDays(-7)) & "</td></tr>")
+        If Item.Quantity > 1 Then Html.Append("<tr><td>Quantity:" & vbCr & "</td><td>" & Item.Quantity & " available</td></tr>")
         If Item.BuyItNow Then
             Html.Append("<tr><td><img alt=""Buy It Now""> <span>Price:</span> <b>US $" & Item.Price.ToString("0.00", Invariant) & "</b></td></tr>")
         Else

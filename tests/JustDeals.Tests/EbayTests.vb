@@ -79,6 +79,18 @@ Public Class EbayTests
     End Sub
 
     <Fact>
+    Public Sub BuyItNowStopsWhenTheConfirmationHasNoToken()
+        Fresh()
+        Run(Sub()
+                AddAccount("alice", "wonderland")
+                JustDealsDataset.Tables("Results").Rows.Add("110000000004", "", "Canon EOS 40D body only", "120.00", "", "9.99", "", False, "US $", "camerashop", "", "KAUCTION", "", False, False, 0)
+                Assert.False(Ebay.UseBuyItNow("KAUCTION", "alice"))
+                Assert.Contains("Preparing to use Buy it Now on auction #110000000004 ""Canon EOS 40D body only""... failed.", LogText())
+                Assert.DoesNotContain("Submitting Buy it Now bid for auction #110000000004", LogText())
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub ItemPageShippingAndUserIDComeFromTheStandIn()
         Fresh()
         Run(Sub()
@@ -97,6 +109,26 @@ Public Class EbayTests
                 Settings("ZIPCode") = "10001"
                 Assert.Equal("12.50", Ebay.CalculateShipping("110000000002"))
                 Assert.Equal("sales@camerashop.example", Ebay.ConvertUserID("camerashop", "110000000001"))
+
+                ' The seller's own listing of several: each buyer is read once.
+                AddAccount("camerashop", "shutter")
+                Listing.Quantity = 3
+                Listing.Buyer = "alice"
+                Auction = Ebay.RetrieveEbayAuction("110000000001")
+                Assert.Equal("alice", Auction.DutchBidders)
+                Assert.Equal("1", Auction.NumberOfBids)
+
+                ' In the mature audiences section the first account signs in once and reads it.
+                Server.Listings.Single(Function(l) l.ItemNumber = "110000000005").Adult = True
+                Auction = Ebay.RetrieveEbayAuction("110000000005")
+                Assert.True(Auction.Valid)
+                Assert.Equal("Nikon D300 camera body", Auction.Title)
+                Assert.True(JustDealsDataset.Tables("Users").Rows(0)("AdultLogin"))
+
+                ' A page without the title and seller block still reads.
+                Dim Pages As New PageListener With {.Proxied = "<html><body>Listing moved</body></html>"}
+                Settings("ProxyPort") = Pages.Port.ToString()
+                Assert.True(Ebay.RetrieveEbayAuction("110000000001").Valid)
             End Sub)
     End Sub
 
@@ -117,6 +149,14 @@ Public Class EbayTests
                 Dim News As cNews = Application.OpenForms.OfType(Of cNews).Single()
                 Assert.Contains("Version 2.3.0", News.txtNews.Text)
                 Assert.DoesNotContain("Holiday deals", News.txtNews.Text)
+                News.Close()
+
+                ' A feed that ends with a line feed after its last "#".
+                Dim Pages As New PageListener With {.Proxied = "2026-12-10 14:00" & vbLf & "Version 2.3.0" & vbLf & "A new version is ready." & vbLf & "#" & vbLf}
+                Settings("ProxyPort") = Pages.Port.ToString()
+                CheckForNews()
+                News = Application.OpenForms.OfType(Of cNews).Single()
+                Assert.Contains("A new version is ready.", News.txtNews.Text)
                 News.Close()
             End Sub)
     End Sub
@@ -142,6 +182,8 @@ Public Class EbayTests
                 Assert.Contains("An internet problem has occured while communicating with eBay.", LogText())
 
                 File.Delete(Folder & "Auctions\page.jpg")
+                DownloadFile(Pages.Url("/page"), Folder & "Auctions\page.jpg")
+                Assert.Equal("<html>the page</html>", File.ReadAllText(Folder & "Auctions\page.jpg"))
                 DownloadFile(Pages.Url("/page"), Folder & "Auctions\page.jpg")
                 Assert.Equal("<html>the page</html>", File.ReadAllText(Folder & "Auctions\page.jpg"))
             End Sub)

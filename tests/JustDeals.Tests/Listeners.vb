@@ -81,9 +81,11 @@ End Class
 
 ''' <summary>
 ''' A plain local web server: /page answers a page, /redirect sends to /page, anything else 404.
+''' As the program's proxy, it answers every absolute URL with Proxied when that is set.
 ''' </summary>
 Public Class PageListener
     Public ReadOnly Port As Integer
+    Public Proxied As String
     Private ReadOnly Listener As New TcpListener(IPAddress.Loopback, 0)
 
     Public Sub New()
@@ -97,7 +99,9 @@ Public Class PageListener
                                                Do While Reader.ReadLine() <> ""
                                                Loop
                                                Dim Answer As String
-                                               If Path = "/page" Then
+                                               If Proxied IsNot Nothing AndAlso Path.StartsWith("http://") Then
+                                                   Answer = "HTTP/1.0 200 OK" & vbCrLf & vbCrLf & Proxied
+                                               ElseIf Path = "/page" Then
                                                    Answer = "HTTP/1.0 200 OK" & vbCrLf & vbCrLf & "<html>the page</html>"
                                                ElseIf Path = "/redirect" Then
                                                    Answer = "HTTP/1.0 302 Found" & vbCrLf & "Location: /page" & vbCrLf & vbCrLf

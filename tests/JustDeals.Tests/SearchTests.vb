@@ -33,6 +33,34 @@ Public Class SearchTests
     End Sub
 
     <Fact>
+    Public Sub NormalAuctionsAreReadFromTheirOwnFormatAndPrice()
+        Fresh()
+        Run(Sub()
+                Dim Key As String = NewSearch("Canon EOS 40D", Sub(r) r("IncludeNormalAuctions") = True)
+                SearchNow(Key)
+                Dim Found As List(Of DataRow) = ResultsOf(Key)
+                Assert.Equal({"110000000001", "110000000002", "110000000003", "110000000004"}, Found.Select(Function(r) CStr(r("ItemNumber"))).OrderBy(Function(n) n).ToArray())
+                Dim Auction As DataRow = Found.Single(Function(r) r("ItemNumber") = "110000000004")
+                Assert.False(Auction("BIN"))
+                Assert.Equal("120.00", Auction("Price"))
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub UnreadableResultsPageIsSavedAndTheSearchCommandsComeBack()
+        Fresh()
+        Dim Pages As New PageListener With {.Proxied = "<html><a href=""http://cgi.ebay.com/ws/eBayISAPI.dll?ViewItem&item=1&hash=item1a"">A listing</a></html>"}
+        Run(Sub()
+                Dim Key As String = NewSearch("Canon EOS 40D")
+                Settings("ProxyPort") = Pages.Port.ToString()
+                SearchNow(Key)
+                Assert.Contains("Unable to process search results, please send file below to support. (item)", LogText())
+                Assert.True(fMain.ToolStripButtonSearchAll.Enabled)
+                Assert.True(fMain.ToolStripButtonResults.Enabled)
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub PriceLimitExcludedSellerAndFeedbackMinimumKeepListingsOut()
         Fresh()
         Run(Sub()
