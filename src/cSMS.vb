@@ -56,10 +56,9 @@ Public Class cSMS
       End If
     End If
 
-    ' Returns False only when neither the provider nor Email gave a domain.
+    ' Returns False when neither the provider nor Email gave a domain, or when sending failed.
     If EmailAddress <> "" Then
-      modEmail.SendMail(CleanPhoneNumber(PhoneNumber) & "@" & EmailAddress, Message, "")
-      Return True
+      Return modEmail.SendMail(CleanPhoneNumber(PhoneNumber) & "@" & EmailAddress, Message, "") = ""
     End If
     Return False
   End Function

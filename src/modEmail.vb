@@ -44,6 +44,8 @@ Module modEmail
             End If
 
             client.Send(mail)
+            client.Dispose()
+            mail.Dispose()
 
             Return ""
         Catch ex As Exception

@@ -241,6 +241,7 @@ Public Class SMTP
         Try
             nwStream = tcpClient.GetStream()
         Catch e As Exception
+            tcpClient.Close()
             RaiseEvent OnError("Error Connecting To " & mvarServer, SMTPErrors.ErrorConnect)
             Return SMTPErrors.ErrorConnect
         End Try
@@ -296,7 +297,7 @@ Public Class SMTP
         End If
 
 
-        strOut = "MAIL FROM:<" & StripLineBreaks(Me.mvarFrom) & " > " & vbCrLf
+        strOut = "MAIL FROM:<" & StripLineBreaks(Me.mvarFrom) & ">" & vbCrLf
 
         ReturnVal = SendMessage(System.Text.Encoding.ASCII.GetBytes(strOut), nwStream)
         If ReturnVal = SMTPErrors.NoError Then
@@ -394,8 +395,8 @@ Public Class SMTP
         End If
 
         strOut = "Date: "
-        strOut = strOut & Date.Now.ToString("ddd, d MMM yyyy ")
-        strOut = strOut & TimeZone.CurrentTimeZone.ToUniversalTime(DateTime.Now).ToString("HH:mm:ss 0000 ") + vbCrLf
+        strOut = strOut & Date.UtcNow.ToString("ddd, d MMM yyyy ")
+        strOut = strOut & TimeZone.CurrentTimeZone.ToUniversalTime(DateTime.Now).ToString("HH:mm:ss +0000 ") + vbCrLf
 
         ReturnVal = SendMessage(System.Text.Encoding.ASCII.GetBytes(strOut), nwStream)
         If ReturnVal <> SMTPErrors.NoError Then
@@ -406,39 +407,45 @@ Public Class SMTP
         End If
 
         ' These loops read the lists after SendToRecipients pruned them, so rejected addresses
-        ' never appear in the To or CC headers. BCC addresses get no header line, only their RCPT
-        ' TO.
+        ' never appear in the To or CC headers. Each list goes into one header line, its
+        ' addresses split by commas. BCC addresses get no header line, only their RCPT TO.
+        strOut = ""
         For Each threc In Me.mvarRecipients
+            If strOut <> "" Then strOut = strOut & ", "
             If threc.RecipientName <> "" Then
-                strOut = "TO: " & StripLineBreaks(threc.RecipientName) & "<" & StripLineBreaks(threc.EMailAddress) & ">" & vbCrLf
+                strOut = strOut & StripLineBreaks(threc.RecipientName) & "<" & StripLineBreaks(threc.EMailAddress) & ">"
             Else
-                strOut = "TO: " & StripLineBreaks(threc.EMailAddress) & vbCrLf
-            End If
-
-            ReturnVal = SendMessage(System.Text.Encoding.ASCII.GetBytes(strOut), nwStream)
-            If ReturnVal <> SMTPErrors.NoError Then
-                Send = ReturnVal
-                nwStream.Close()
-                tcpClient.Close()
-                Exit Function
+                strOut = strOut & StripLineBreaks(threc.EMailAddress)
             End If
         Next
 
+        ReturnVal = SendMessage(System.Text.Encoding.ASCII.GetBytes("TO: " & strOut & vbCrLf), nwStream)
+        If ReturnVal <> SMTPErrors.NoError Then
+            Send = ReturnVal
+            nwStream.Close()
+            tcpClient.Close()
+            Exit Function
+        End If
+
+        strOut = ""
         For Each threc In Me.mvarCCRecipients
+            If strOut <> "" Then strOut = strOut & ", "
             If threc.RecipientName <> "" Then
-                strOut = "CC: " & StripLineBreaks(threc.RecipientName) & "<" & StripLineBreaks(threc.EMailAddress) & ">" & vbCrLf
+                strOut = strOut & StripLineBreaks(threc.RecipientName) & "<" & StripLineBreaks(threc.EMailAddress) & ">"
             Else
-                strOut = "CC: " & StripLineBreaks(threc.EMailAddress) & vbCrLf
+                strOut = strOut & StripLineBreaks(threc.EMailAddress)
             End If
+        Next
 
-            ReturnVal = SendMessage(System.Text.Encoding.ASCII.GetBytes(strOut), nwStream)
+        If strOut <> "" Then
+            ReturnVal = SendMessage(System.Text.Encoding.ASCII.GetBytes("CC: " & strOut & vbCrLf), nwStream)
             If ReturnVal <> SMTPErrors.NoError Then
                 Send = ReturnVal
                 nwStream.Close()
                 tcpClient.Close()
                 Exit Function
             End If
-        Next
+        End If
 
         strOut = "Reply-To: " & StripLineBreaks(Me.mvarFrom) & vbCrLf
 
@@ -494,32 +501,44 @@ Public Class SMTP
             strOut = strOut & " charset=""iso-8859-1""" & vbCrLf
             strOut = strOut & vbCrLf & Me.mvarMessageHTML & vbCrLf
         Else
+            strOut = strOut & "MIME-Version: 1.0" & vbCrLf
             If Me.mvarAttachments.Count > 0 Then
                 strOut = strOut & vbCrLf & "--#TALTEVIO_FILE_BOUNDARY#" & vbCrLf
             End If
+            ' The text goes out as it is, in 7-bit ASCII.
             strOut = strOut & "Content-Type: text/plain; charset=us-ascii" & vbCrLf
-            strOut = strOut & "Content-Transfer-Encoding: quoted-printable" & vbCrLf
+            strOut = strOut & "Content-Transfer-Encoding: 7bit" & vbCrLf
             strOut = strOut & vbCrLf & Me.mvarMessageText & vbCrLf
         End If
 
         Dim strTemp As String
+        Dim strEncoded As String
 
         If Me.mvarAttachments.Count > 0 Then
             For Each strTemp In Me.mvarAttachments
                 RaiseEvent OnStatusChange(SMTPStatus.StatusStartFileEncode)
 
                 strOut = strOut & vbCrLf & vbCrLf & "--#TALTEVIO_FILE_BOUNDARY#" & vbCrLf
-                strOut = strOut & "Content-Type: application/octet-stream; name=" & System.IO.Path.GetFileName(strTemp.ToString) & vbCrLf
+                strOut = strOut & "Content-Type: application/octet-stream; name=""" & System.IO.Path.GetFileName(strTemp.ToString) & """" & vbCrLf
                 strOut = strOut & "Content-Transfer-Encoding: base64" & vbCrLf
-                strOut = strOut & "Content-Disposition: attachment; filename=" & System.IO.Path.GetFileName(strTemp.ToString) & vbCrLf
-                strOut = strOut & vbCrLf & ConvertToBase64(strTemp)
+                strOut = strOut & "Content-Disposition: attachment; filename=""" & System.IO.Path.GetFileName(strTemp.ToString) & """" & vbCrLf
+                strEncoded = ConvertToBase64(strTemp)
+                If strEncoded Is Nothing Then
+                    Send = SMTPErrors.ErrorReadingAttachment
+                    nwStream.Close()
+                    tcpClient.Close()
+                    Exit Function
+                End If
+                strOut = strOut & vbCrLf & strEncoded
                 RaiseEvent OnStatusChange(SMTPStatus.StatusEndFileEncode)
             Next
             strOut = strOut & vbCrLf & "--#TALTEVIO_FILE_BOUNDARY#--" & vbCrLf
         End If
 
         ' A line holding only a period ends the DATA section; the server answers it with the code
-        ' checked below.
+        ' checked below. Every line of the message that starts with a period gets a second one,
+        ' which the server takes off, so no such line can end the section early.
+        strOut = Replace(strOut, vbLf & ".", vbLf & "..")
         strOut = strOut & vbCrLf & "." & vbCrLf
 
 
@@ -603,33 +622,38 @@ Public Class SMTP
     Private Function GetResponse(ByRef strResponse As String, ByVal ThisStream As Net.Sockets.NetworkStream) As SMTPErrors
         Dim bReadData(2048) As Byte
         Dim dblStartTime As Double
-        dblStartTime = Date.Now.TimeOfDay.TotalSeconds
+        dblStartTime = Date.UtcNow.Ticks / TimeSpan.TicksPerSecond
         Dim iLen As Integer
         Dim dblWaitTime As Double
 
         Try
-            ' Polls instead of blocking in Read. DoEvents keeps the Windows Forms message loop
-            ' running, so the UI and other event handlers can run while Send waits. mvarTimeOut is
-            ' in seconds, compared with elapsed TimeOfDay seconds.
-            Do Until ThisStream.DataAvailable
-                dblWaitTime = Date.Now.TimeOfDay.TotalSeconds - dblStartTime
-                If dblWaitTime > mvarTimeOut Then
-                    RaiseEvent OnError("Timeout waiting for data ", SMTPErrors.ErrorTimeOut)
-                    Return SMTPErrors.ErrorTimeOut
+            strResponse = ""
+            ' Reads until the reply is whole: it ends with a line break, and its last line has no
+            ' "-" after the code, as every line but the last of a multi-line reply has.
+            Do
+                ' Polls instead of blocking in Read. DoEvents keeps the Windows Forms message loop
+                ' running, so the UI and other event handlers can run while Send waits. mvarTimeOut
+                ' is in seconds, compared with the seconds elapsed since the call.
+                Do Until ThisStream.DataAvailable
+                    dblWaitTime = Date.UtcNow.Ticks / TimeSpan.TicksPerSecond - dblStartTime
+                    If dblWaitTime > mvarTimeOut Then
+                        RaiseEvent OnError("Timeout waiting for data ", SMTPErrors.ErrorTimeOut)
+                        Return SMTPErrors.ErrorTimeOut
+                    End If
+                    System.Windows.Forms.Application.DoEvents()
+                Loop
+                If ThisStream.DataAvailable = True Then
+                    ' Each Read takes at most 2049 bytes, since the array bound 2048 is an upper
+                    ' index. Callers look only at the first three characters, the reply code.
+                    iLen = ThisStream.Read(bReadData, 0, bReadData.Length)
+                    strResponse = strResponse & System.Text.Encoding.ASCII.GetString(bReadData, 0, iLen)
+                Else
+                    RaiseEvent OnError("No Data to read", SMTPErrors.ErrorGetResponse)
+                    Return SMTPErrors.ErrorGetResponse
                 End If
-                System.Windows.Forms.Application.DoEvents()
-            Loop
-            If ThisStream.DataAvailable = True Then
-                ' Takes a single Read of at most 2049 bytes, since the array bound 2048 is an
-                ' upper index. Callers look only at the first three characters, the reply code.
-                iLen = ThisStream.Read(bReadData, 0, bReadData.Length)
-                strResponse = System.Text.Encoding.ASCII.GetString(bReadData, 0, iLen)
-                RaiseEvent OnResponse(strResponse)
-                Return SMTPErrors.NoError
-            Else
-                RaiseEvent OnError("No Data to read", SMTPErrors.ErrorGetResponse)
-                Return SMTPErrors.ErrorGetResponse
-            End If
+            Loop Until strResponse.EndsWith(vbLf) AndAlso Mid(strResponse, InStrRev(strResponse, vbLf, Len(strResponse) - 1) + 4, 1) <> "-"
+            RaiseEvent OnResponse(strResponse)
+            Return SMTPErrors.NoError
         Catch exp As Exception
             RaiseEvent OnError("Error Reading Data :" & exp.Message, SMTPErrors.ErrorGetResponse)
             Return SMTPErrors.ErrorGetResponse
@@ -651,7 +675,8 @@ Public Class SMTP
 
         For Each threc In Recip
             tempstring = "RCPT TO:<" & StripLineBreaks(threc.EMailAddress) & ">" & vbCrLf
-            SendMessage(System.Text.Encoding.ASCII.GetBytes(tempstring), ThisStream)
+            retval = SendMessage(System.Text.Encoding.ASCII.GetBytes(tempstring), ThisStream)
+            If retval <> SMTPErrors.NoError Then Return retval
             retval = GetResponse(strResponse, ThisStream)
             If retval = SMTPErrors.NoError Then
                 Select Case strResponse.Substring(0, 3)
@@ -686,7 +711,7 @@ Public Class SMTP
 
     ''' <summary>
     ''' Reads the whole file into memory. On any failure it raises OnError with
-    ''' ErrorReadingAttachment and returns an empty string instead of throwing.
+    ''' ErrorReadingAttachment and returns Nothing instead of throwing.
     ''' </summary>
     Private Function ConvertToBase64(ByVal strFile As String) As String
         Try
@@ -711,7 +736,7 @@ Public Class SMTP
             Return sb.ToString()
         Catch exp As Exception
             RaiseEvent OnError("Error Converting " & strFile & " to Base64: " & exp.Message, SMTPErrors.ErrorReadingAttachment)
-            Return ""
+            Return Nothing
         End Try
 
     End Function

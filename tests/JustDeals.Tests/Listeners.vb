@@ -4,8 +4,9 @@ Imports System.Text
 Imports System.Threading
 
 ''' <summary>
-''' A local SMTP server for the tests: keeps each message's envelope recipients and text, and
-''' answers 550 to the recipients listed in Refused.
+''' A local SMTP server for the tests: greets in two lines sent apart, keeps each message's
+''' envelope recipients and text (taking off the period that starts a stuffed line), answers 550
+''' to the recipients listed in Refused and 501 to a sender path with a space before its ">".
 ''' </summary>
 Public Class SmtpListener
     Public ReadOnly Port As Integer
@@ -32,12 +33,16 @@ Public Class SmtpListener
         Using Client
             Dim Reader As New IO.StreamReader(Client.GetStream(), Encoding.ASCII)
             Dim Writer As New IO.StreamWriter(Client.GetStream(), Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
-            Writer.WriteLine("220 localhost ready")
+            Writer.WriteLine("220-localhost")
+            Thread.Sleep(100)
+            Writer.WriteLine("220 ready")
             Do
                 Dim Line As String = Reader.ReadLine()
                 If Line Is Nothing Then Exit Do
                 Dim Verb As String = Line.Split(" "c, ":"c)(0).ToUpper()
-                If Verb = "RCPT" Then
+                If Verb = "MAIL" AndAlso Line.Contains(" >") Then
+                    Writer.WriteLine("501 syntax error in the sender path")
+                ElseIf Verb = "RCPT" Then
                     Dim Address As String = Line.Substring(Line.IndexOf("<"c) + 1).TrimEnd(">"c, " "c)
                     If Refused.Contains(Address) Then
                         Writer.WriteLine("550 no such user")
@@ -53,6 +58,7 @@ Public Class SmtpListener
                     Do
                         Dim DataLine As String = Reader.ReadLine()
                         If DataLine Is Nothing OrElse DataLine = "." Then Exit Do
+                        If DataLine.StartsWith(".") Then DataLine = DataLine.Substring(1)
                         Text.AppendLine(DataLine)
                     Loop
                     SyncLock Me

@@ -52,19 +52,23 @@ Public Class MailTests
         File.WriteAllBytes(Attachment, Enumerable.Range(0, 300).Select(Function(i) CByte(i Mod 256)).ToArray())
         Dim Errors As New List(Of SMTP.SMTPErrors)
         Run(Sub()
-                Dim Sender As New SMTP With {.Server = "127.0.0.1", .Port = Mail.Port, .From = "me@example.com", .Subject = "Report", .MessageText = "See the file."}
+                Dim Sender As New SMTP With {.Server = "127.0.0.1", .Port = Mail.Port, .From = "me@example.com", .Subject = "Report",
+                    .MessageText = "See the file: total=3D 5" & vbCrLf & "." & vbCrLf & ".hidden line"}
                 AddHandler Sender.OnError, Sub(Text, Kind) Errors.Add(Kind)
                 Sender.AddRecipient("friend@example.com", "Friend")
                 Sender.AddRecipient("gone@example.com", "Gone")
+                Sender.AddRecipient("pal@example.com", "")
                 Sender.AddCCRecipient("copy@example.com", "Copy")
                 Sender.AddAttachment(Attachment)
                 Assert.Equal(SMTP.SMTPErrors.NoError, Sender.Send())
-                Assert.Equal(1, Sender.ToRecipients.Cast(Of Recipient).Count())
+                Assert.Equal(2, Sender.ToRecipients.Cast(Of Recipient).Count())
             End Sub)
         Assert.Equal({SMTP.SMTPErrors.ErrorRecipientNotFound}, Errors.ToArray())
-        Assert.Equal({"friend@example.com", "copy@example.com"}, Mail.Recipients.ToArray())
+        Assert.Equal({"friend@example.com", "pal@example.com", "copy@example.com"}, Mail.Recipients.ToArray())
         Dim Message As String = Mail.Messages.Single()
-        Assert.Contains("CC: Copy<copy@example.com>", Message)
+        Dim NL As String = Environment.NewLine
+        Assert.Contains("TO: Friend<friend@example.com>, pal@example.com" & NL & "CC: Copy<copy@example.com>", Message)
+        Assert.Contains("Content-Transfer-Encoding: 7bit" & NL & NL & "See the file: total=3D 5" & NL & "." & NL & ".hidden line" & NL, Message)
         Assert.Contains(Convert.ToBase64String(File.ReadAllBytes(Attachment)).Substring(0, 60), Message.Replace(vbCrLf, ""))
 
         Dim Closed As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
