@@ -538,7 +538,7 @@ Public Class SMTP
         ' A line holding only a period ends the DATA section; the server answers it with the code
         ' checked below. Every line of the message that starts with a period gets a second one,
         ' which the server takes off, so no such line can end the section early.
-        strOut = Replace(strOut, vbLf & ".", vbLf & "..")
+        strOut = Replace(strOut, vbCrLf & ".", vbCrLf & "..")
         strOut = strOut & vbCrLf & "." & vbCrLf
 
 
