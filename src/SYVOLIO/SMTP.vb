@@ -395,8 +395,7 @@ Public Class SMTP
         End If
 
         strOut = "Date: "
-        strOut = strOut & Date.UtcNow.ToString("ddd, d MMM yyyy ")
-        strOut = strOut & TimeZone.CurrentTimeZone.ToUniversalTime(DateTime.Now).ToString("HH:mm:ss +0000 ") + vbCrLf
+        strOut = strOut & Date.UtcNow.ToString("ddd, d MMM yyyy HH:mm:ss +0000 ") + vbCrLf
 
         ReturnVal = SendMessage(System.Text.Encoding.ASCII.GetBytes(strOut), nwStream)
         If ReturnVal <> SMTPErrors.NoError Then
