@@ -124,7 +124,7 @@ Public Class Attachments
   Public Sub AddAttachment(ByVal Attach As String)
     mvarAttachments.Add(Attach)
   End Sub
-  Public Sub RemovemAttachment(ByVal Attach As String)
+  Public Sub RemoveAttachment(ByVal Attach As String)
     ' Removes the first string equal to Attach, compared case-sensitively. Nothing happens if it
     ' is absent.
     mvarAttachments.Remove(Attach)

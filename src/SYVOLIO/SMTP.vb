@@ -178,7 +178,7 @@ Public Class SMTP
     End Sub
 
     Public Sub RemoveAttachment(ByVal FileName As String)
-        mvarAttachments.RemovemAttachment(FileName)
+        mvarAttachments.RemoveAttachment(FileName)
     End Sub
 
     Public Property Server() As String
@@ -608,7 +608,6 @@ Public Class SMTP
     ''' Write failures are reported through OnError and returned as ErrorSendMessage, not thrown.
     ''' </summary>
     Private Function SendMessage(ByVal bSendData() As Byte, ByVal ThisStream As Net.Sockets.NetworkStream) As SMTPErrors
-        Dim x As Integer = 0
         Try
             ThisStream.Write(bSendData, 0, bSendData.Length)
         Catch exp As Exception
