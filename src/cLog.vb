@@ -219,7 +219,7 @@ Public Class cLog
         End If
 
         Loading = False
-        Log.StatusLog("JustDeals 2.2.52 has started.", colorHeader)
+        Log.StatusLog("JustDeals " & ProgramVer & " has started.", colorHeader)
     End Sub
 
 
