@@ -48,7 +48,7 @@ Module Utilities
         Dim html As String
         Dim dateError As String
         Dim days As Integer
-        Dim pipeLoc As Integer
+        Dim colonLoc As Integer
         Dim date_ As String
         Dim version As String
 
@@ -58,15 +58,15 @@ Module Utilities
             html = modInternet.OpenURL("http://www.vendor.example/justdeals/currentversion2.txt", "")
             ' The response is read as "version:date". With no colon, the busy flag is cleared
             ' and the result is False.
-            pipeLoc = InStr(1, html, ":")  'checks for end of version
-            If pipeLoc = 0 Then GUI.SetBusy(False) : Exit Function
+            colonLoc = InStr(1, html, ":")  'checks for end of version
+            If colonLoc = 0 Then GUI.SetBusy(False) : Exit Function
 
-            version = Left(html, pipeLoc - 1)
-            date_ = Mid(html, pipeLoc + 1)
+            version = Left(html, colonLoc - 1)
+            date_ = Mid(html, colonLoc + 1)
 
-            ' The literal is the version treated as installed, so a newer value on the site
-            ' only counts if it is above this string.
-            If IsNewVersionAvailable(version, "2.2.52") Then
+            ' ProgramVer is the version treated as installed, so a newer value on the site
+            ' only counts if it is above it.
+            If IsNewVersionAvailable(version, ProgramVer) Then
                 ' A date that does not parse throws into the Catch. A negative day count
                 ' matches no branch, so no age phrase goes into the message.
                 days = DateDiff("d", date_, Now)
@@ -98,8 +98,8 @@ Module Utilities
         Catch ex As Exception
             ' dateError is reused here to hold the debug file name that the log lines report.
             dateError = SaveHTMLDebugFile("CheckForUpdates", html)
-            Globals.Log.StatusLog("JustDeals was unable to check for new updates.", LogType.WARNING, -1)
-            Globals.Log.StatusLog("The reason has been saved at Logs\" & dateError, LogType.WARNING, -1)
+            Globals.Log.StatusLog("JustDeals was unable to check for new updates.", LogType.Warning, -1)
+            Globals.Log.StatusLog("The reason has been saved at Logs\" & dateError, LogType.Warning, -1)
             Globals.Log.BlankLine()
             GUI.SetBusy(False)
             Return False
@@ -150,12 +150,12 @@ Module Utilities
         Dim hasNews As Boolean
         Dim html As String
 
-        Dim rec As New cNews
+        Dim fNews As New cNews
         html = modInternet.OpenURL("http://www.vendor.example/justdeals/news.txt", "")
         If html = "" Or html = "none" Then Exit Sub
         Dim lines() As String = Split(html, vbLf)
 
-        rec.txtNews.Clear()
+        fNews.txtNews.Clear()
         Do
             Dim date_ As Date = lines(i)
             i += 1
@@ -181,7 +181,7 @@ Module Utilities
             Loop Until newStory = "#"
 
             If date_ > Databases.JustDealsDataset.Tables("Settings").Rows(0)("LastNewsCheck") Then
-                If hasNews Then rec.txtNews.SelectedText = vbNewLine
+                If hasNews Then fNews.txtNews.SelectedText = vbNewLine
 
                 Dim time As String = Format(date_, "MMMM dd, yyyy h:mm tt")
                 ' "9:30 AM" becomes "9:30 am". Any suffix other than AM loses its last two
@@ -193,19 +193,19 @@ Module Utilities
                 End If
 
                 'header
-                rec.txtNews.SelectionFont = New Font("Microsoft Sans Serif", 10, FontStyle.Bold)
-                rec.txtNews.SelectionColor = Color.Black
-                rec.txtNews.SelectedText = header & vbNewLine
+                fNews.txtNews.SelectionFont = New Font("Microsoft Sans Serif", 10, FontStyle.Bold)
+                fNews.txtNews.SelectionColor = Color.Black
+                fNews.txtNews.SelectedText = header & vbNewLine
 
                 'posted
-                rec.txtNews.SelectionFont = New Font("Microsoft Sans Serif", 8.25)
-                rec.txtNews.SelectionColor = Color.Gray
-                rec.txtNews.SelectedText = time & vbNewLine & vbNewLine
+                fNews.txtNews.SelectionFont = New Font("Microsoft Sans Serif", 8.25)
+                fNews.txtNews.SelectionColor = Color.Gray
+                fNews.txtNews.SelectedText = time & vbNewLine & vbNewLine
 
                 'point text
-                rec.txtNews.SelectionFont = New Font("Microsoft Sans Serif", 8.25)
-                rec.txtNews.SelectionColor = Color.Black
-                rec.txtNews.SelectedText = text
+                fNews.txtNews.SelectionFont = New Font("Microsoft Sans Serif", 8.25)
+                fNews.txtNews.SelectionColor = Color.Black
+                fNews.txtNews.SelectedText = text
 
                 hasNews = True
             End If
@@ -214,11 +214,11 @@ Module Utilities
         'hasnews and news is current, Doitt!
         If Not hasNews Then Exit Sub
 
-        rec.Show()
+        fNews.Show()
         ' Toggling TopMost brings the window to the front without keeping it above other
         ' windows.
-        rec.TopMost = True
-        rec.TopMost = False
+        fNews.TopMost = True
+        fNews.TopMost = False
 
         If File.Exists(AppDomain.CurrentDomain.BaseDirectory & "news.wav") Then
             GUI.PlaySound(AppDomain.CurrentDomain.BaseDirectory & "news.wav")
@@ -322,7 +322,6 @@ Module Utilities
                 If File.Exists(text) Or Directory.Exists(text) Then
                     If Not text.ToLower().EndsWith(".chm") Then
                         Dim startInfo As New ProcessStartInfo()
-                        Dim p As New Process()
                         startInfo.FileName = "explorer"
                         startInfo.Arguments = text
                         Process.Start(startInfo)
