@@ -19,13 +19,13 @@ Module modInternet
     ''' Returns True when fetching the Google home page gives any content.
     ''' </summary>
     Public Function IsConnected() As Boolean
-        Dim BusyFlag As Boolean = Globals.BusyFlag
+        Dim WasBusy As Boolean = Globals.BusyFlag
 
         GUI.SetBusy(True)
         Dim strIOResult As String = OpenURL("http://www.google.com")
 
         ' Clears the busy state only if it was not already set before this call.
-        If BusyFlag = False Then GUI.SetBusy(False)
+        If WasBusy = False Then GUI.SetBusy(False)
 
         If strIOResult = "" Then
             Return False
@@ -70,7 +70,7 @@ Module modInternet
     ''' OpenURL's wait loop that the request has finished.
     ''' </summary>
     Private Sub ThreadOpenURL()
-        Dim MaxAttempts As Integer
+        Dim Attempts As Integer
         Dim RedirectHack As Boolean
 
         ' Cookies are kept in a per-user folder under the application directory. Without a user
@@ -94,8 +94,8 @@ Module modInternet
             ' Nothing returned counts as a failure and gets one retry. After that, HTML becomes ""
             ' so the checks below can compare strings.
             If HTML Is Nothing Then
-                MaxAttempts = MaxAttempts + 1
-                If MaxAttempts < 2 Then
+                Attempts = Attempts + 1
+                If Attempts < 2 Then
                     Continue Do
                 Else
                     HTML = ""
@@ -165,12 +165,12 @@ Module modInternet
             ' A 404 and requests to the vendor or Google hosts are not logged. URL may already
             ' hold the redirect target here.
             If HTTPLastStatus <> "404" And InStr(1, URL.ToLower, "http://www.vendor.example") <= 0 And InStr(1, URL.ToLower, "http://www.google.com") <= 0 Then
-                Log.StatusLog("An internet problem has occured while communicating with eBay.", 3, -1)
-                Log.StatusLog("If this problem continues please check your firewall settings.  The reported reason was:", 3, -1)
+                Log.StatusLog("An internet problem has occured while communicating with eBay.", cLog.colorWarning, -1)
+                Log.StatusLog("If this problem continues please check your firewall settings.  The reported reason was:", cLog.colorWarning, -1)
                 ErrorLines = Split(HTTPLastErrorText, vbCrLf)
                 For LineIndex = 0 To UBound(ErrorLines)
                     If ErrorLines(LineIndex) <> "" Then
-                        Log.StatusLog("    " & ErrorLines(LineIndex), 3, -1)
+                        Log.StatusLog("    " & ErrorLines(LineIndex), cLog.colorWarning, -1)
                     End If
                 Next
                 Log.BlankLine()
@@ -183,14 +183,14 @@ Module modInternet
         Return HTML
     End Function
     Private Sub ThreadDownloadFile()
-        Dim MaxAttempts As Integer
+        Dim Attempts As Integer
 
         Do
             Dim abImageData() As Byte = HTTP.QuickGet(URL)
             ' A missing or empty result gets one retry; if both attempts fail, no file is written.
             If abImageData Is Nothing OrElse abImageData.Length = 0 Then
-                MaxAttempts = MaxAttempts + 1
-                If MaxAttempts < 2 Then
+                Attempts = Attempts + 1
+                If Attempts < 2 Then
                     Continue Do
                 End If
             Else
