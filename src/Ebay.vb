@@ -133,7 +133,7 @@ Module Ebay
         Dim Finish As Integer
         Dim FileName As String
         Dim AccountUserID As String
-        Dim ItemTitle As String
+        Dim EmailAddress As String
 
         If InStr(1, UserID, "@") > 0 Then Return UserID
 
@@ -157,8 +157,8 @@ Module Ebay
 
                 Finish = InStr(Start, HTML, """")
                 If Finish > 0 Then
-                    ItemTitle = Mid(HTML, Start + 7, Finish - Start - 7)
-                    Return ItemTitle
+                    EmailAddress = Mid(HTML, Start + 7, Finish - Start - 7)
+                    Return EmailAddress
                 End If
 
             End If
@@ -176,7 +176,7 @@ Module Ebay
         Dim Position As Integer
         Dim Position1 As Integer
         Dim Position2 As Integer
-        Dim EndDate As String
+        Dim Field As String
         Dim StartDate As Date
         Dim EndDateTime As Date
         Dim HTML As String
@@ -309,7 +309,7 @@ Retry:
 
         'End-of-auction time
 
-        EndDate = ""
+        Field = ""
 
         Position = InStr(1, HTML, " (Ends ")
         If Position > 0 Then
@@ -317,7 +317,7 @@ Retry:
             Position1 = InStr(Position, HTML, ")")
             If Position1 > 0 Then
 
-                EndDate = Mid(HTML, Position + 7, Position1 - Position - 7)
+                Field = Mid(HTML, Position + 7, Position1 - Position - 7)
 
             End If
 
@@ -329,19 +329,19 @@ Retry:
             Position1 = InStr(Position, HTML, ")")
             If Position1 > 0 Then
 
-                EndDate = Mid(HTML, Position + 10, Position1 - Position - 10)
+                Field = Mid(HTML, Position + 10, Position1 - Position - 10)
 
             End If
 
         End If
 
-        If EndDate <> "" Then
+        If Field <> "" Then
 
-            Position = InStrRev(EndDate, " ")
+            Position = InStrRev(Field, " ")
             If Position > 0 Then
 
-                EndDate = Left(EndDate, Position - 1)
-                RetrieveEbayAuction.Closes = CDate(EndDate).AddHours(TimeZoneOffset())
+                Field = Left(Field, Position - 1)
+                RetrieveEbayAuction.Closes = CDate(Field).AddHours(TimeZoneOffset())
 
             End If
 
@@ -360,11 +360,11 @@ Retry:
                 Position1 = InStr(Position, HTMLLower, "</td>")
                 If Position1 > 0 Then
 
-                    EndDate = Mid(HTML, Position + 4, Position1 - Position - 4)
-                    Position = InStr(1, EndDate, " ")
+                    Field = Mid(HTML, Position + 4, Position1 - Position - 4)
+                    Position = InStr(1, Field, " ")
                     If Position > 0 Then
 
-                        RetrieveEbayAuction.Quantity = Left(EndDate, Position - 1)
+                        RetrieveEbayAuction.Quantity = Left(Field, Position - 1)
 
                     End If
 
@@ -383,11 +383,11 @@ Retry:
                     Position1 = InStr(Position, HTMLLower, "</td>")
                     If Position1 > 0 Then
 
-                        EndDate = Mid(HTML, Position + 2, Position1 - Position - 2)
-                        Position = InStr(1, EndDate, " ")
+                        Field = Mid(HTML, Position + 2, Position1 - Position - 2)
+                        Position = InStr(1, Field, " ")
                         If Position > 0 Then
 
-                            RetrieveEbayAuction.Quantity = Left(EndDate, Position - 1)
+                            RetrieveEbayAuction.Quantity = Left(Field, Position - 1)
 
                         End If
 
@@ -414,8 +414,8 @@ Retry:
                 Position1 = InStr(Position, HTMLLower, "&")
                 If Position1 > 0 Then
 
-                    EndDate = Mid(HTML, Position + 7, Position1 - Position - 7)
-                    RetrieveEbayAuction.Seller = HttpUtility.HtmlDecode(EndDate)
+                    Field = Mid(HTML, Position + 7, Position1 - Position - 7)
+                    RetrieveEbayAuction.Seller = HttpUtility.HtmlDecode(Field)
                     RetrieveEbayAuction.Seller = HttpUtility.UrlDecode(RetrieveEbayAuction.Seller)
 
                 End If
@@ -434,8 +434,8 @@ Retry:
             Position = InStr(Position, HTML, """>")
             If Position > 0 Then
                 Position1 = InStr(Position, HTML, "<")
-                EndDate = Mid(HTML, Position + 2, Position1 - Position - 2)
-                RetrieveEbayAuction.Feedback = EndDate
+                Field = Mid(HTML, Position + 2, Position1 - Position - 2)
+                RetrieveEbayAuction.Feedback = Field
             End If
 
         End If
@@ -454,8 +454,8 @@ Retry:
                 Position1 = InStr(Position, HTMLLower, "<b>")
                 If Position1 > 0 Then
 
-                    EndDate = Mid(HTML, Position + 7, Position1 - Position - 7)
-                    RetrieveEbayAuction.MinimumBid = EndDate.Trim
+                    Field = Mid(HTML, Position + 7, Position1 - Position - 7)
+                    RetrieveEbayAuction.MinimumBid = Field.Trim
 
                 End If
 
@@ -482,8 +482,8 @@ Retry:
                     Position1 = InStr(Position, HTMLLower, "</b>")
                     If Position1 > 0 Then
 
-                        EndDate = Mid(HTML, Position + 3, Position1 - Position - 3)
-                        RetrieveEbayAuction.BuyItNowPrice = EndDate.Trim
+                        Field = Mid(HTML, Position + 3, Position1 - Position - 3)
+                        RetrieveEbayAuction.BuyItNowPrice = Field.Trim
 
                     End If
 
@@ -519,8 +519,8 @@ Retry:
                     Position1 = InStr(Position, HTMLLower, "</b>")
                     If Position1 > 0 Then
 
-                        EndDate = Mid(HTML, Position + 3, Position1 - Position - 3)
-                        RetrieveEbayAuction.CurrentBid = EndDate
+                        Field = Mid(HTML, Position + 3, Position1 - Position - 3)
+                        RetrieveEbayAuction.CurrentBid = Field
 
                     End If
 
@@ -555,9 +555,9 @@ Retry:
                         Position1 = InStr(Position, HTMLLower, " ")
                         If Position1 > 0 Then
 
-                            EndDate = Mid(HTML, Position + 1, Position1 - Position - 1)
-                            If EndDate = "Bidders" Then EndDate = ""
-                            RetrieveEbayAuction.NumberOfBids = EndDate
+                            Field = Mid(HTML, Position + 1, Position1 - Position - 1)
+                            If Field = "Bidders" Then Field = ""
+                            RetrieveEbayAuction.NumberOfBids = Field
 
                         End If
 
@@ -606,8 +606,8 @@ Retry:
                         If Position1 > Position2 Then Position1 = Position2
                         If Position1 > 0 Then
 
-                            EndDate = Mid(HTML, Position + 7, Position1 - Position - 7)
-                            RetrieveEbayAuction.HighBidder = EndDate.Trim
+                            Field = Mid(HTML, Position + 7, Position1 - Position - 7)
+                            RetrieveEbayAuction.HighBidder = Field.Trim
                             RetrieveEbayAuction.HighBidder = HttpUtility.HtmlDecode(RetrieveEbayAuction.HighBidder)
                             RetrieveEbayAuction.HighBidder = HttpUtility.UrlDecode(RetrieveEbayAuction.HighBidder)
 
@@ -638,11 +638,11 @@ Retry:
                 Position1 = InStr(Position, HTMLLower, "</td>")
                 If Position1 > 0 Then
 
-                    EndDate = Mid(HTML, Position + 4, Position1 - Position - 4)
-                    Position = InStrRev(EndDate, " ")
+                    Field = Mid(HTML, Position + 4, Position1 - Position - 4)
+                    Position = InStrRev(Field, " ")
                     If Position > 0 Then
 
-                        RetrieveEbayAuction.StartDate = CDate(Left(EndDate, Position - 1))
+                        RetrieveEbayAuction.StartDate = CDate(Left(Field, Position - 1))
                         RetrieveEbayAuction.StartDate = RetrieveEbayAuction.StartDate.AddHours(TimeZoneOffset())
 
                     End If
@@ -662,11 +662,11 @@ Retry:
                 Position1 = InStr(Position, HTMLLower, "</td>")
                 If Position1 > 0 Then
 
-                    EndDate = Mid(HTML, Position + 7, Position1 - Position - 7)
-                    Position = InStrRev(EndDate, " ")
+                    Field = Mid(HTML, Position + 7, Position1 - Position - 7)
+                    Position = InStrRev(Field, " ")
                     If Position > 0 Then
 
-                        RetrieveEbayAuction.StartDate = CDate(Left(EndDate, Position - 1))
+                        RetrieveEbayAuction.StartDate = CDate(Left(Field, Position - 1))
                         RetrieveEbayAuction.StartDate = RetrieveEbayAuction.StartDate.AddHours(TimeZoneOffset())
 
                     End If
@@ -698,16 +698,16 @@ Retry:
                 Position1 = InStr(Position, HTMLLower, "</td>")
                 If Position1 > 0 Then
 
-                    EndDate = Mid(HTML, Position + 4, Position1 - Position - 4)
-                    Position = InStr(1, EndDate, " -")
+                    Field = Mid(HTML, Position + 4, Position1 - Position - 4)
+                    Position = InStr(1, Field, " -")
                     If Position > 0 Then
 
-                        EndDate = Left(EndDate, Position - 1)
-                        If Val(ConvertPrice(EndDate)) > 0 Then RetrieveEbayAuction.Shipping = EndDate.Trim
+                        Field = Left(Field, Position - 1)
+                        If Val(ConvertPrice(Field)) > 0 Then RetrieveEbayAuction.Shipping = Field.Trim
 
                     End If
 
-                    If InStr(1, EndDate, ">Calculate shipping costs<") > 0 Then
+                    If InStr(1, Field, ">Calculate shipping costs<") > 0 Then
 
                         RetrieveEbayAuction.CalculateShipping = True
                         RetrieveEbayAuction.Shipping = ""
@@ -729,9 +729,9 @@ Retry:
                     Position2 = InStr(Position, HTMLLower, "</b>")
                     If Position2 > 0 Then
 
-                        EndDate = Mid(HTML, Position1 + 3, Position2 - Position1 - 3)
-                        If Val(ConvertPrice(EndDate)) > 0 Then RetrieveEbayAuction.Shipping = EndDate.Trim
-                        If InStr(1, EndDate, ">Calculate<") > 0 Then
+                        Field = Mid(HTML, Position1 + 3, Position2 - Position1 - 3)
+                        If Val(ConvertPrice(Field)) > 0 Then RetrieveEbayAuction.Shipping = Field.Trim
+                        If InStr(1, Field, ">Calculate<") > 0 Then
 
                             RetrieveEbayAuction.CalculateShipping = True
                             RetrieveEbayAuction.Shipping = ""
@@ -759,8 +759,8 @@ Retry:
             Position = InStrRev(HTMLLower, vbTab & "(", Position1)
             If Position > 0 Then
 
-                EndDate = Mid(HTML, Position + 2, Position1 - Position - 2)
-                RetrieveEbayAuction.StartingBid = EndDate.Trim
+                Field = Mid(HTML, Position + 2, Position1 - Position - 2)
+                RetrieveEbayAuction.StartingBid = Field.Trim
 
             End If
 
@@ -773,8 +773,8 @@ Retry:
                 If Position1 > 0 Then
 
                     Position2 = InStr(Position1, HTML, "</td>")
-                    EndDate = Mid(HTML, Position1 + 2, Position2 - Position1 - 2)
-                    RetrieveEbayAuction.StartingBid = EndDate.Trim
+                    Field = Mid(HTML, Position1 + 2, Position2 - Position1 - 2)
+                    RetrieveEbayAuction.StartingBid = Field.Trim
 
                 End If
 
@@ -839,17 +839,17 @@ Retry:
                             Position1 = InStr(Position, HTMLLower, """")
                             If Position1 > 0 Then
 
-                                EndDate = Mid(HTML, Position + 24, Position1 - Position - 24)
-                                EndDate = HttpUtility.HtmlDecode(EndDate)
-                                EndDate = HttpUtility.UrlDecode(EndDate)
+                                Field = Mid(HTML, Position + 24, Position1 - Position - 24)
+                                Field = HttpUtility.HtmlDecode(Field)
+                                Field = HttpUtility.UrlDecode(Field)
                                 Count += 1
                                 If RetrieveEbayAuction.DutchBidders = "" Then
 
-                                    RetrieveEbayAuction.DutchBidders = EndDate
+                                    RetrieveEbayAuction.DutchBidders = Field
 
                                 Else
 
-                                    RetrieveEbayAuction.DutchBidders &= "," & EndDate
+                                    RetrieveEbayAuction.DutchBidders &= "," & Field
 
                                 End If
 
@@ -888,17 +888,17 @@ Retry:
                                         Position1 = InStr(Position, HTMLLower, """")
                                         If Position1 > 0 Then
 
-                                            EndDate = Mid(HTML, Position + 24, Position1 - Position - 24)
-                                            EndDate = HttpUtility.HtmlDecode(EndDate)
-                                            EndDate = HttpUtility.UrlDecode(EndDate)
+                                            Field = Mid(HTML, Position + 24, Position1 - Position - 24)
+                                            Field = HttpUtility.HtmlDecode(Field)
+                                            Field = HttpUtility.UrlDecode(Field)
                                             Count += 1
                                             If RetrieveEbayAuction.DutchBidders = "" Then
 
-                                                RetrieveEbayAuction.DutchBidders = EndDate
+                                                RetrieveEbayAuction.DutchBidders = Field
 
                                             Else
 
-                                                RetrieveEbayAuction.DutchBidders &= "," & EndDate
+                                                RetrieveEbayAuction.DutchBidders &= "," & Field
 
                                             End If
 
@@ -941,17 +941,17 @@ Retry:
                             Position1 = InStr(Position, HTMLLower, """")
                             If Position1 > 0 Then
 
-                                EndDate = Mid(HTML, Position + 24, Position1 - Position - 24)
-                                EndDate = HttpUtility.HtmlDecode(EndDate)
-                                EndDate = HttpUtility.UrlDecode(EndDate)
+                                Field = Mid(HTML, Position + 24, Position1 - Position - 24)
+                                Field = HttpUtility.HtmlDecode(Field)
+                                Field = HttpUtility.UrlDecode(Field)
                                 Count += 1
                                 If RetrieveEbayAuction.DutchBidders = "" Then
 
-                                    RetrieveEbayAuction.DutchBidders = EndDate
+                                    RetrieveEbayAuction.DutchBidders = Field
 
                                 Else
 
-                                    RetrieveEbayAuction.DutchBidders &= "," & EndDate
+                                    RetrieveEbayAuction.DutchBidders &= "," & Field
 
                                 End If
 
@@ -1028,7 +1028,7 @@ Retry:
         Dim ItemNumber As String
         Dim SearchRow As Integer
         Dim myStok As String
-        Dim myFirfilterID As String
+        Dim myFiredFilterID As String
 
         Row = Databases.SeekRecord("Results", "Key", Key)
         If Row = -1 Then Exit Function
@@ -1124,14 +1124,14 @@ Retry:
 
         If InStr(1, HTMLLower, ">attention buyer<") > 0 Then
             myStok = ""
-            myFirfilterID = ""
+            myFiredFilterID = ""
             Position = InStr(1, HTML, """firedFilterId""")
             If Position > 0 Then
                 Position = InStrRev(HTML, "value=""", Position)
                 If Position > 0 Then
 
                     Position1 = InStr(Position + 7, HTML, """")
-                    If Position1 > 0 Then myFirfilterID = Mid(HTML, Position + 7, Position1 - Position - 7)
+                    If Position1 > 0 Then myFiredFilterID = Mid(HTML, Position + 7, Position1 - Position - 7)
 
                 End If
 
@@ -1148,7 +1148,7 @@ Retry:
 
             End If
             Globals.Log.StatusLog("Bypassing bid notice for auction #" & ItemNumber, LogType.Normal, -1)
-            HTML = OpenURL("http://offer.ebay.com/ws/eBayISAPI.dll?MfcISAPICommand=BinConfirm&uiid=" & BidConfirm & "&item=" & ItemNumber & "&Quantity=1&javascriptenabled=0&mode=1&stok=" & myStok & "&firedFilterId=" & myFirfilterID, UserID)
+            HTML = OpenURL("http://offer.ebay.com/ws/eBayISAPI.dll?MfcISAPICommand=BinConfirm&uiid=" & BidConfirm & "&item=" & ItemNumber & "&Quantity=1&javascriptenabled=0&mode=1&stok=" & myStok & "&firedFilterId=" & myFiredFilterID, UserID)
             HTMLLower = HTML.ToLower
         End If
 
@@ -1251,12 +1251,10 @@ Retry:
 
         Dim Buffer As Byte()
         Dim myEncoder As New System.Text.ASCIIEncoding
-        Dim newText As String
 
         Buffer = myEncoder.GetBytes(Text)
-        newText = myEncoder.GetString(Buffer)
 
-        Return newText
+        Return myEncoder.GetString(Buffer)
 
     End Function
 End Module
