@@ -207,7 +207,7 @@ Module modJustDeals
 
     If Not InBrowserOnly Then
       Log.BlankLine()
-      z = Log.StatusLog("Checking for new auctions under """ & ShrinkString(Name, 60) & """ ... ", 1, -1)
+      z = Log.StatusLog("Checking for new auctions under """ & ShrinkString(Name, 60) & """ ... ", cLog.colorNormal, -1)
     End If
     Dim PageNumber As Int32 = 1
     FoundNewResults = False
@@ -394,8 +394,8 @@ Module modJustDeals
       If HTML <> "" And Position = 0 And InStr(1, HTML, "hash=item") > 0 Then
         tempString = SaveHTMLDebugFile("Search", HTML)
         Log.BlankLine()
-        Log.StatusLog("Unable to process search results, please send file below to support. (item)", 3, -1)
-        Log.StatusLog("The HTML has been saved at Logs\" & tempString, 3, -1)
+        Log.StatusLog("Unable to process search results, please send file below to support. (item)", cLog.colorWarning, -1)
+        Log.StatusLog("The HTML has been saved at Logs\" & tempString, cLog.colorWarning, -1)
         SetBusy(False)
         fMain.Cursor = Cursors.Arrow
         fMain.mnuSearchesSearch.Enabled = True
@@ -443,8 +443,8 @@ Module modJustDeals
                 Catch
                   tempString = SaveHTMLDebugFile("Search", HTML)
                   Log.BlankLine()
-                  Log.StatusLog("Unable to process search results, please send file below to support. (convert)", 3, -1)
-                  Log.StatusLog("The HTML has been saved at Logs\" & tempString, 3, -1)
+                  Log.StatusLog("Unable to process search results, please send file below to support. (convert)", cLog.colorWarning, -1)
+                  Log.StatusLog("The HTML has been saved at Logs\" & tempString, cLog.colorWarning, -1)
                   fMain.Cursor = Cursors.Arrow
                   SetBusy(False)
                   fMain.mnuSearchesSearch.Enabled = True
@@ -667,8 +667,8 @@ Module modJustDeals
             If Position = 0 Then
               tempString = SaveHTMLDebugFile("Debug Search", HTML)
               Log.BlankLine()
-              Log.StatusLog("Unable to process search results. " & URL, 3, -1)
-              Log.StatusLog("The HTML has been saved at Logs\" & tempString & " - " & URL, 3, -1)
+              Log.StatusLog("Unable to process search results. " & URL, cLog.colorWarning, -1)
+              Log.StatusLog("The HTML has been saved at Logs\" & tempString & " - " & URL, cLog.colorWarning, -1)
               fMain.Cursor = Cursors.Arrow
               SetBusy(False)
               fMain.mnuSearchesSearch.Enabled = True
@@ -834,8 +834,8 @@ Module modJustDeals
                     Closes = DateFromText(tempString.Trim)
                     If Closes = "" Then
                       tempString = SaveHTMLDebugFile("Search", HTML)
-                      Log.StatusLog("Unable to process search results, please send file below to support.", 3, -1)
-                      Log.StatusLog("The HTML has been saved at Logs\" & tempString, 3, -1)
+                      Log.StatusLog("Unable to process search results, please send file below to support.", cLog.colorWarning, -1)
+                      Log.StatusLog("The HTML has been saved at Logs\" & tempString, cLog.colorWarning, -1)
                       SetBusy(False)
                       fMain.Cursor = Cursors.Arrow
                       fMain.mnuSearchesSearch.Enabled = True
@@ -952,7 +952,7 @@ Module modJustDeals
             If Bid = False And NewAuctionResultsPage = False Then
               If Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("CheckForMinimumFeedbackRating") = True Then
                 If Val(Feedback) < Val(Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("MinimumFeedbackRating")) Then
-                  Log.StatusLog("Skipping auction #" & ItemNumber & " """ & tempString3 & """ at " & Symbol & BINString & " on Feedback of " & Feedback & " (" & FeedbackPercent & "%)", 3, -1)
+                  Log.StatusLog("Skipping auction #" & ItemNumber & " """ & tempString3 & """ at " & Symbol & BINString & " on Feedback of " & Feedback & " (" & FeedbackPercent & "%)", cLog.colorWarning, -1)
                   Bid = True
                   'Create a blank Results entry so this auction won't generate a number of "Skipping auction" events for every search that contains the auction
                   dr3 = Databases.JustDealsDataset.Tables("Results").NewRow()
@@ -981,7 +981,7 @@ Module modJustDeals
             If Bid = False And NewAuctionResultsPage = False Then
               If Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("CheckForMinimumFeedbackPercentage") = True Then
                 If Val(FeedbackPercent) < Val(Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("MinimumFeedbackPercentage")) Then
-                  Log.StatusLog("Skipping auction #" & ItemNumber & " """ & tempString3 & """ at " & Symbol & BINString & " on Feedback of " & Feedback & " (" & FeedbackPercent & "%)", 3, -1)
+                  Log.StatusLog("Skipping auction #" & ItemNumber & " """ & tempString3 & """ at " & Symbol & BINString & " on Feedback of " & Feedback & " (" & FeedbackPercent & "%)", cLog.colorWarning, -1)
                   Bid = True
                   'Create a blank Results entry so this auction won't generate a number of "Skipping auction" events for every search that contains the auction
                   dr2 = Databases.JustDealsDataset.Tables("Results").NewRow()
@@ -1047,12 +1047,12 @@ Module modJustDeals
               End If
 
               If Val(Shipping) > 0 Then
-                Log.StatusLog("Adding auction #" & ItemNumber & " """ & tempString3 & """ at " & Symbol & BINString & " + " & Symbol & Shipping & " ... ok", 1, -1)
+                Log.StatusLog("Adding auction #" & ItemNumber & " """ & tempString3 & """ at " & Symbol & BINString & " + " & Symbol & Shipping & " ... ok", cLog.colorNormal, -1)
               Else
                 If Shipping = "0.00" Then
-                  Log.StatusLog("Adding auction #" & ItemNumber & " """ & tempString3 & """ at " & Symbol & BINString & " + Free Shipping ... ok", 1, -1)
+                  Log.StatusLog("Adding auction #" & ItemNumber & " """ & tempString3 & """ at " & Symbol & BINString & " + Free Shipping ... ok", cLog.colorNormal, -1)
                 Else
-                  Log.StatusLog("Adding auction #" & ItemNumber & " """ & tempString3 & """ at " & Symbol & BINString & " ... ok", 1, -1)
+                  Log.StatusLog("Adding auction #" & ItemNumber & " """ & tempString3 & """ at " & Symbol & BINString & " ... ok", cLog.colorNormal, -1)
                 End If
               End If
 
@@ -1152,13 +1152,13 @@ Module modJustDeals
     SaveDatabase()
 
     If TotalResults = 0 Then
-      Log.StatusLog("No new auctions since last check.", 2, -1)
+      Log.StatusLog("No new auctions since last check.", cLog.colorInformation, -1)
     Else
       i = SeekRecord("Searches", "Key", Key)
       ' j is the Results row of the cheapest new listing. The alert, SMS and e-mail text below
       ' read it.
       j = SeekRecord("Results", "Key", CheapestString)
-      Log.StatusLog(TotalResults.ToString & " new auction" & S(TotalResults) & " " & WasWere(TotalResults) & " found.", 2, -1)
+      Log.StatusLog(TotalResults.ToString & " new auction" & S(TotalResults) & " " & WasWere(TotalResults) & " found.", cLog.colorInformation, -1)
       ' Alerts, sound, auto-buy and messages happen only when at least one new row is Buy It Now.
       ' Otherwise only the count is logged.
       If FoundBIN Then
@@ -1226,7 +1226,7 @@ Module modJustDeals
       End If
     End If
 
-    Log.StatusLog("ok", 1, z)
+    Log.StatusLog("ok", cLog.colorNormal, z)
 
     ' This must run after parsing so it compares against this run's item list. It also resets that
     ' list.
@@ -1333,7 +1333,7 @@ Module modJustDeals
     fMain.mnuSearchesSearch.Enabled = False
     fMain.ToolStripButtonSearchAll.Enabled = False
     Log.BlankLine()
-    p = Log.StatusLog("Retrieving favorite searches from eBay... ", 1, -1)
+    p = Log.StatusLog("Retrieving favorite searches from eBay... ", cLog.colorNormal, -1)
     For i = 0 To Databases.JustDealsDataset.Tables("Users").Rows.Count - 1
       UserName = Databases.JustDealsDataset.Tables("Users").Rows(i).Item("UserID")
       Ebay.SignIn(UserName, False)
@@ -1384,7 +1384,7 @@ Module modJustDeals
                 Next
                 j = SeekRecord("Searches", "Key", DateFound)
                 DrawGridLine(Items.Index, j)
-                Log.StatusLog("Adding keyword """ & SearchName & """ ... ok", 1, -1)
+                Log.StatusLog("Adding keyword """ & SearchName & """ ... ok", cLog.colorNormal, -1)
                 NewSearch = NewSearch + 1
               End If
             End If
@@ -1392,11 +1392,11 @@ Module modJustDeals
         End If
       Loop Until Position = 0
     Next
-    Log.StatusLog("ok", 1, p)
+    Log.StatusLog("ok", cLog.colorNormal, p)
     If NewSearch = 0 Then
-      Log.StatusLog("No new keywords since last check.", 2, -1)
+      Log.StatusLog("No new keywords since last check.", cLog.colorInformation, -1)
     Else
-      Log.StatusLog(NewSearch.ToString & " new keyword" & S(NewSearch) & " " & WasWere(NewSearch) & " found.", 2, -1)
+      Log.StatusLog(NewSearch.ToString & " new keyword" & S(NewSearch) & " " & WasWere(NewSearch) & " found.", cLog.colorInformation, -1)
     End If
     fMain.Cursor = Cursors.Arrow
     fMain.ToolStripButtonSearch.Enabled = True
@@ -1483,7 +1483,7 @@ Module modJustDeals
     Dim h As Int32
     Dim d As Date = Now()
     If text = "" Or text Is Nothing Then
-      Log.StatusLog("Error extracting auction date.", 3, -1)
+      Log.StatusLog("Error extracting auction date.", cLog.colorWarning, -1)
       Return ""
     Else
       Dim vals() As String = Split(text, " ")
