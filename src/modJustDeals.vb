@@ -1307,18 +1307,18 @@ Module modJustDeals
     'Go to favorite searches and get all the saved searches
 
     Dim i As Int32
-    Dim p As Int32
+    Dim LogPosition As Int32
     Dim k As Int32
-    Dim DateFound As String
+    Dim NewKey As String
     Dim Position As Int32
     Dim EndPosition As Int32
 
     Dim dr As DataRow
     Dim NewSearch As Int32
-    Dim Items As ListViewItem
+    Dim NewItem As ListViewItem
     Dim j As Int32
 
-    Dim Searches As String
+    Dim HTML As String
     Dim SearchName As String
     Dim UserName As String
 
@@ -1333,22 +1333,22 @@ Module modJustDeals
     fMain.mnuSearchesSearch.Enabled = False
     fMain.ToolStripButtonSearchAll.Enabled = False
     Log.BlankLine()
-    p = Log.StatusLog("Retrieving favorite searches from eBay... ", cLog.colorNormal, -1)
+    LogPosition = Log.StatusLog("Retrieving favorite searches from eBay... ", cLog.colorNormal, -1)
     For i = 0 To Databases.JustDealsDataset.Tables("Users").Rows.Count - 1
       UserName = Databases.JustDealsDataset.Tables("Users").Rows(i).Item("UserID")
       Ebay.SignIn(UserName, False)
-      Searches = OpenURL("http://my.ebay.com/ws/eBayISAPI.dll?MyeBay&LogUID=" & UserName & "&CurrentPage=MyeBayFavoriteSearches", UserName)
+      HTML = OpenURL("http://my.ebay.com/ws/eBayISAPI.dll?MyeBay&LogUID=" & UserName & "&CurrentPage=MyeBayFavoriteSearches", UserName)
       Position = 1
       Do
         ' Position stays at the name's start, so the next search for "set_link" continues after
         ' it.
-        Position = InStr(Position, Searches, "set_link"">")
+        Position = InStr(Position, HTML, "set_link"">")
         If Position > 0 Then
-          Position = InStr(Position + 10, Searches, """>")
+          Position = InStr(Position + 10, HTML, """>")
           If Position > 0 Then
-            EndPosition = InStr(Position, Searches, "</a>")
+            EndPosition = InStr(Position, HTML, "</a>")
             If EndPosition > 0 Then
-              SearchName = Mid(Searches, Position + 2, EndPosition - Position - 2)
+              SearchName = Mid(HTML, Position + 2, EndPosition - Position - 2)
               If SeekRecord("Searches", "Keyword", SearchName) = -1 Then
                 dr = Databases.JustDealsDataset.Tables("Searches").NewRow()
                 dr.Item("Keyword") = SearchName
@@ -1374,16 +1374,16 @@ Module modJustDeals
                 dr.Item("LowestPrice") = ""
                 dr.Item("NewResults") = ""
                 dr.Item("TotalResults") = ""
-                DateFound = GenerateKey()
-                dr.Item("Key") = DateFound
+                NewKey = GenerateKey()
+                dr.Item("Key") = NewKey
                 dr.Item("Tab") = GUI.SelectedTab
                 Databases.JustDealsDataset.Tables("Searches").Rows.Add(dr)
-                Items = fMain.lstSearches.Items.Add("")
+                NewItem = fMain.lstSearches.Items.Add("")
                 For k = 1 To Databases.JustDealsDataset.Tables("SearchColumns").Rows.Count - 1
-                  Items.SubItems.Add("")
+                  NewItem.SubItems.Add("")
                 Next
-                j = SeekRecord("Searches", "Key", DateFound)
-                DrawGridLine(Items.Index, j)
+                j = SeekRecord("Searches", "Key", NewKey)
+                DrawGridLine(NewItem.Index, j)
                 Log.StatusLog("Adding keyword """ & SearchName & """ ... ok", cLog.colorNormal, -1)
                 NewSearch = NewSearch + 1
               End If
@@ -1392,7 +1392,7 @@ Module modJustDeals
         End If
       Loop Until Position = 0
     Next
-    Log.StatusLog("ok", cLog.colorNormal, p)
+    Log.StatusLog("ok", cLog.colorNormal, LogPosition)
     If NewSearch = 0 Then
       Log.StatusLog("No new keywords since last check.", cLog.colorInformation, -1)
     Else
@@ -1415,7 +1415,7 @@ Module modJustDeals
   ''' </summary>
   Public Sub RemoveClosedAuctions(Optional ByVal Key As String = "")
     Dim i As Int32
-    Dim MissingResult As Boolean
+    Dim KeepResult As Boolean
     Dim j As Int32
     Dim s As Int32
 
@@ -1435,19 +1435,19 @@ Module modJustDeals
       If AuctionsFromLastSearchCount > -1 Then
         For i = Databases.JustDealsDataset.Tables("Results").Rows.Count - 1 To 0 Step -1
           If Databases.JustDealsDataset.Tables("Results").Rows(i).Item("SearchKey") = Key Then
-            MissingResult = False
-            ' MissingResult ends up True when the row was seen in this run or is still tolerated.
+            KeepResult = False
+            ' KeepResult ends up True when the row was seen in this run or is still tolerated.
             ' The counter is reset to 0 whenever the item is seen, so a row is deleted only on its
             ' third run in a row without appearing. For example, missing counts 1 and 2 keep the
             ' row, and 3 deletes it.
             For j = 0 To AuctionsFromLastSearchCount
-              If AuctionsFromLastSearch(j) = Databases.JustDealsDataset.Tables("Results").Rows(i).Item("ItemNumber") Then MissingResult = True : Exit For
+              If AuctionsFromLastSearch(j) = Databases.JustDealsDataset.Tables("Results").Rows(i).Item("ItemNumber") Then KeepResult = True : Exit For
             Next
-            If MissingResult = False Then
+            If KeepResult = False Then
               Databases.JustDealsDataset.Tables("Results").Rows(i).Item("MissingFromResults") = Databases.JustDealsDataset.Tables("Results").Rows(i).Item("MissingFromResults") + 1
-              If Databases.JustDealsDataset.Tables("Results").Rows(i).Item("MissingFromResults") < 3 Then MissingResult = True
+              If Databases.JustDealsDataset.Tables("Results").Rows(i).Item("MissingFromResults") < 3 Then KeepResult = True
             End If
-            If MissingResult = False Then
+            If KeepResult = False Then
               If fMain.lstSearches.Items.Count > 0 Then
                 For j = 0 To fMain.lstSearches.Items.Count - 1
                   If fMain.lstSearches.Items(j).Tag = Databases.JustDealsDataset.Tables("Results").Rows(i).Item("SearchKey") Then
