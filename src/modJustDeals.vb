@@ -135,10 +135,10 @@ Module modJustDeals
   Public Sub Search(ByVal Key As String, Optional ByVal InBrowserOnly As Boolean = False)
 
     Dim TotalResults As Int32
-    Dim PauseInternet As Boolean
+    Dim AutoBidWon As Boolean
     Dim FoundBIN As Boolean = False
     Dim ItemCount As Int32
-    Dim z As Int32
+    Dim LogPosition As Int32
     Dim FoundNewResults As Boolean = False
     Dim StatusMessage As String = ""
     Dim PositionSlash As Int32
@@ -149,14 +149,14 @@ Module modJustDeals
     Dim HTML As String
     Dim tempString As String
     Dim tempString2 As String
-    Dim tempString3 As String
-    Dim CheapestString As String
+    Dim Title As String
+    Dim CheapestKey As String
     Dim CheapestPrice As Double
     Dim Position As Int32
     Dim Position2 As Int32
     Dim PricePosition As Int32
     Dim AutoBid As Boolean
-    Dim Bid As Boolean
+    Dim Skip As Boolean
     Dim SearchKeyword As String
     Dim URL As String
     Dim ItemURL As String
@@ -165,31 +165,31 @@ Module modJustDeals
     Dim j As Int32
     Dim Seller As String
     Dim LastSearch As String = ""
-    Dim LastSearchItem As String = ""
-    Dim AutoBidKey As String
-    Dim NotifyEmailKey As String
+    Dim ListingHTML As String = ""
+    Dim SMSMessage As String
+    Dim EmailSubject As String
     Dim EndItem As Int32
     Dim Shipping As String
     Dim BINString As String
     Dim Location As String
     Dim Country As String
     Dim IsBIN As Boolean
-    Dim Title As String
+    Dim FormatText As String
     Dim Closes As String
     Dim NotBINPrice As String
     Dim Feedback As String
     Dim FeedbackPercent As String
     Dim AllExcludedSellers As String
-    Dim FoundNewAuctions As Boolean
-    Dim NewAuctionResultsPage As Boolean
-    Dim SecondsDifference As Double
+    Dim NewPageLayout As Boolean
+    Dim MissingFeedback As Boolean
+    Dim CheapestNewPrice As Double
     Dim EndPosition As Int32
     Dim d As Date
     Dim sellers() As String
     Dim dr As DataRow
     Dim dr2 As DataRow
     Dim dr3 As DataRow
-    Dim DateFound As String
+    Dim NewKey As String
     Dim sms As cSMS
     Dim RegionName As String
     Dim Name As String
@@ -207,7 +207,7 @@ Module modJustDeals
 
     If Not InBrowserOnly Then
       Log.BlankLine()
-      z = Log.StatusLog("Checking for new auctions under """ & ShrinkString(Name, 60) & """ ... ", cLog.colorNormal, -1)
+      LogPosition = Log.StatusLog("Checking for new auctions under """ & ShrinkString(Name, 60) & """ ... ", cLog.colorNormal, -1)
     End If
     Dim PageNumber As Int32 = 1
     FoundNewResults = False
@@ -406,11 +406,11 @@ Module modJustDeals
 
       ' A timeMs attribute selects the newer page layout for format, price and end-time parsing.
       ' The flag is never reset, so once set it stays set for the remaining pages.
-      If InStr(1, HTML, "timeMs=""") > 0 Then FoundNewAuctions = True
+      If InStr(1, HTML, "timeMs=""") > 0 Then NewPageLayout = True
 
       If Position > 0 Then
         Do
-          NewAuctionResultsPage = False
+          MissingFeedback = False
           ItemCount = ItemCount + 1
           Debug.WriteLine(ItemCount)
           ItemNumber = ""
@@ -462,16 +462,16 @@ Module modJustDeals
           End If
 
           LastSearch = ""
-          LastSearchItem = ""
+          ListingHTML = ""
           If Position > 0 Then
             PositionPeriod = InStr(Position, HTML, "</table>")
             If PositionPeriod > 0 Then
-              LastSearchItem = Mid$(HTML, Position, PositionPeriod - Position)
-              PositionSlash = InStr(1, LastSearchItem.ToLower, "http://thumbs")
+              ListingHTML = Mid$(HTML, Position, PositionPeriod - Position)
+              PositionSlash = InStr(1, ListingHTML.ToLower, "http://thumbs")
               If PositionSlash > 0 Then
-                LastSlash = InStr(PositionSlash, LastSearchItem, """")
+                LastSlash = InStr(PositionSlash, ListingHTML, """")
                 If LastSlash > 0 Then
-                  LastSearch = Mid$(LastSearchItem, PositionSlash, LastSlash - PositionSlash)
+                  LastSearch = Mid$(ListingHTML, PositionSlash, LastSlash - PositionSlash)
                   LastSearch = Replace(LastSearch, """ alt=""Item image", "")
                 End If
               End If
@@ -485,55 +485,55 @@ Module modJustDeals
           'Get Title
           If Position > 0 Then
             PricePosition = Position
-            tempString3 = ""
+            Title = ""
 
-            If LastSearchItem <> "" Then
+            If ListingHTML <> "" Then
               ' The title comes from the title attribute after "class=\"vip"; the 7 characters of
               ' `title="` are skipped. Otherwise it comes from the link text after "'>" up to
               ' "</a>".
-              PositionPeriod = InStr(LastSearchItem, "class=""vip")
+              PositionPeriod = InStr(ListingHTML, "class=""vip")
               If PositionPeriod > 0 Then
-                PositionPeriod = InStr(PositionPeriod, LastSearchItem, "title=")
+                PositionPeriod = InStr(PositionPeriod, ListingHTML, "title=")
                 If PositionPeriod > 0 Then
-                  PositionSlash = InStr(PositionPeriod + 1, LastSearchItem, "'>")
-                  If PositionSlash = 0 Then PositionSlash = InStr(PositionPeriod + 1, LastSearchItem, """>")
+                  PositionSlash = InStr(PositionPeriod + 1, ListingHTML, "'>")
+                  If PositionSlash = 0 Then PositionSlash = InStr(PositionPeriod + 1, ListingHTML, """>")
                   If PositionSlash > 0 Then
-                    tempString3 = Mid(LastSearchItem, PositionPeriod + 7, PositionSlash - PositionPeriod - 7)
-                    tempString3 = HttpUtility.HtmlDecode(tempString3)
-                    PositionSlash = InStr(1, tempString3, "' itemprop=")
-                    If PositionSlash > 0 Then tempString3 = Left(tempString3, PositionSlash - 1)
-                    PositionSlash = InStr(1, tempString3, """ itemprop=")
-                    If PositionSlash > 0 Then tempString3 = Left(tempString3, PositionSlash - 1)
-                    tempString3 = StripTags(tempString3)
-                    tempString3 = Replace(tempString3, Chr(9), "")
-                    tempString3 = Replace(tempString3, Chr(13), "")
-                    tempString3 = Replace(tempString3, Chr(10), "")
+                    Title = Mid(ListingHTML, PositionPeriod + 7, PositionSlash - PositionPeriod - 7)
+                    Title = HttpUtility.HtmlDecode(Title)
+                    PositionSlash = InStr(1, Title, "' itemprop=")
+                    If PositionSlash > 0 Then Title = Left(Title, PositionSlash - 1)
+                    PositionSlash = InStr(1, Title, """ itemprop=")
+                    If PositionSlash > 0 Then Title = Left(Title, PositionSlash - 1)
+                    Title = StripTags(Title)
+                    Title = Replace(Title, Chr(9), "")
+                    Title = Replace(Title, Chr(13), "")
+                    Title = Replace(Title, Chr(10), "")
                   End If
                 End If
               Else
-                If PositionPeriod = 0 Then PositionPeriod = InStr(LastSearchItem, "class=""v4lnk""")
-                If PositionPeriod = 0 Then PositionPeriod = InStrRev(LastSearchItem, "hash=item")
+                If PositionPeriod = 0 Then PositionPeriod = InStr(ListingHTML, "class=""v4lnk""")
+                If PositionPeriod = 0 Then PositionPeriod = InStrRev(ListingHTML, "hash=item")
                 If PositionPeriod > 0 Then
                   PositionSlash = PositionPeriod
-                  PositionPeriod = InStr(PositionPeriod, LastSearchItem, "'>")
+                  PositionPeriod = InStr(PositionPeriod, ListingHTML, "'>")
                   If PositionPeriod > 0 Then
-                    PositionSlash = InStr(PositionPeriod, LastSearchItem, "</a>")
+                    PositionSlash = InStr(PositionPeriod, ListingHTML, "</a>")
                     If PositionSlash > 0 Then
-                      tempString3 = Mid(LastSearchItem, PositionPeriod + 2, PositionSlash - PositionPeriod - 2)
-                      tempString3 = HttpUtility.HtmlDecode(tempString3)
-                      PositionSlash = InStr(1, tempString3, "' itemprop=")
-                      If PositionSlash > 0 Then tempString3 = Left(tempString3, PositionSlash - 1)
-                      tempString3 = StripTags(tempString3)
-                      tempString3 = Replace(tempString3, Chr(9), "")
-                      tempString3 = Replace(tempString3, Chr(13), "")
-                      tempString3 = Replace(tempString3, Chr(10), "")
+                      Title = Mid(ListingHTML, PositionPeriod + 2, PositionSlash - PositionPeriod - 2)
+                      Title = HttpUtility.HtmlDecode(Title)
+                      PositionSlash = InStr(1, Title, "' itemprop=")
+                      If PositionSlash > 0 Then Title = Left(Title, PositionSlash - 1)
+                      Title = StripTags(Title)
+                      Title = Replace(Title, Chr(9), "")
+                      Title = Replace(Title, Chr(13), "")
+                      Title = Replace(Title, Chr(10), "")
                     End If
                   End If
                 End If
               End If
             End If
 
-            tempString3 = Replace(tempString3, """Click this link to access", "").Trim
+            Title = Replace(Title, """Click this link to access", "").Trim
 
             'Get Seller User ID
             Seller = ""
@@ -615,8 +615,8 @@ Module modJustDeals
             Else
               ' With no feedback field in the row, the listing is exempt from both
               ' minimum-feedback checks. Position goes back to where the feedback search started.
-              NewAuctionResultsPage = True
-              Debug.Print("MISSING FEEDBACK" & tempString3)
+              MissingFeedback = True
+              Debug.Print("MISSING FEEDBACK" & Title)
               Position = PositionPeriod
             End If
             FeedbackPercent = Replace(FeedbackPercent, "%", "")
@@ -624,7 +624,7 @@ Module modJustDeals
             'Check if Format is Buy It Now
             IsBIN = False
             If Position > 0 Then
-              If FoundNewAuctions Then
+              If NewPageLayout Then
                 PositionPeriod = InStr(Position, HTML, "class=""bids")
                 PositionSlash = InStr(Position, HTML, "<div class=""bin"">")
                 If PositionPeriod < PositionSlash And PositionPeriod > 0 Then
@@ -635,12 +635,11 @@ Module modJustDeals
                 If Position > 0 Then
                   PositionPeriod = InStr(Position, HTML, "</td>")
                   If PositionPeriod > 0 Then
-                    ' Title receives the format cell text here, with the 11-character class marker
-                    ' skipped; the listing title is kept in tempString3. In the newer layout, "or
-                    ' best offer" also counts as Buy It Now.
-                    Title = Mid(HTML, Position + 11, PositionPeriod - Position - 11)
-                    If InStr(1, Title.ToLower, "buy it now") > 0 Then IsBIN = True
-                    If InStr(1, Title.ToLower, "or best offer") > 0 Then IsBIN = True
+                    ' FormatText receives the format cell text, with the 11-character class marker
+                    ' skipped. In the newer layout, "or best offer" also counts as Buy It Now.
+                    FormatText = Mid(HTML, Position + 11, PositionPeriod - Position - 11)
+                    If InStr(1, FormatText.ToLower, "buy it now") > 0 Then IsBIN = True
+                    If InStr(1, FormatText.ToLower, "or best offer") > 0 Then IsBIN = True
                   End If
                 End If
               Else
@@ -654,8 +653,8 @@ Module modJustDeals
                 If Position > 0 Then
                   PositionPeriod = InStr(Position, HTML, "</td>")
                   If PositionPeriod > 0 Then
-                    Title = Mid(HTML, Position + 11, PositionPeriod - Position - 11)
-                    If InStr(1, Title.ToLower, "buy it now") > 0 Then IsBIN = True
+                    FormatText = Mid(HTML, Position + 11, PositionPeriod - Position - 11)
+                    If InStr(1, FormatText.ToLower, "buy it now") > 0 Then IsBIN = True
                   End If
                 End If
               End If
@@ -678,7 +677,7 @@ Module modJustDeals
             End If
 
             'Find Buy It Price
-            If FoundNewAuctions Then
+            If NewPageLayout Then
               PricePosition = InStrRev(HTML, "class='pr", Position)
             Else
               If CStr(Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("RegionName")) = "Ireland, Sweden, United Kingdom" Then
@@ -712,7 +711,7 @@ Module modJustDeals
                   NotBINPrice = tempString
                 End If
 
-                If Not FoundNewAuctions Then
+                If Not NewPageLayout Then
                   If PositionSlash > 0 Then
                     If Mid(HTML, PositionSlash, 11) = "</div><div>" Or Mid(HTML, PositionSlash, 11) = "</div>" & vbLf & "<div" Then
                       LastSlash = InStr(PositionSlash + 11, HTML, "<")
@@ -786,7 +785,7 @@ Module modJustDeals
               If Position = 0 Then Position = InStr(PricePosition, HTML, "class=""time ")
               If Position = 0 Then Position = InStr(PricePosition, HTML, "class=""time"">")
               If Position = 0 Then
-                If FoundNewAuctions Then
+                If NewPageLayout Then
                   Position = InStrRev(HTML, "class=""hidlb"">", PricePosition)
                 Else
                   Position = InStr(PricePosition, HTML, "class=""hidlb"">")
@@ -904,7 +903,7 @@ Module modJustDeals
 #If DEBUG Then
             Debug.Print("ItemNumber = " & ItemNumber)
             Debug.Print("Location = " & Location)
-            Debug.Print("Title = " & tempString3)
+            Debug.Print("Title = " & Title)
             Debug.Print("Seller = " & Seller)
             Debug.Print("Price = " & BINString)
             Debug.Print("Shipping = " & Shipping)
@@ -913,26 +912,26 @@ Module modJustDeals
             Debug.Print("")
 #End If
 
-            Bid = False
+            Skip = False
 
-            ' Bid set to True means "do not add as a new result". A listing already in Results has
+            ' Skip set to True means "do not add as a new result". A listing already in Results has
             ' its missing counter reset and is not added again. j is reused below for the seller
             ' loop.
             j = SeekRecord("Results", "ItemNumber", ItemNumber)
             If Not j = -1 Then
               Databases.JustDealsDataset.Tables("Results").Rows(j).Item("MissingFromResults") = 0
-              Bid = True
+              Skip = True
             End If
 
             ' A listing where neither price reads as a number above 0 is skipped.
-            If Val(BINString) = 0 And Val(NotBINPrice) = 0 Then Bid = True
+            If Val(BINString) = 0 And Val(NotBINPrice) = 0 Then Skip = True
 
             'Remove auctions if outside of Price Limits
             If Databases.JustDealsDataset.Tables("Searches").Rows(i).Item("UsePriceRange") = True Then
               If IsBIN Then
-                If Val(CleanPrice(BINString)) + Val(CleanPrice(Shipping)) > Val(ConvertPrice(Databases.JustDealsDataset.Tables("Searches").Rows(i).Item("UpperLimit"))) Then Bid = True
+                If Val(CleanPrice(BINString)) + Val(CleanPrice(Shipping)) > Val(ConvertPrice(Databases.JustDealsDataset.Tables("Searches").Rows(i).Item("UpperLimit"))) Then Skip = True
               Else
-                If Val(CleanPrice(NotBINPrice)) + Val(CleanPrice(Shipping)) > Val(ConvertPrice(Databases.JustDealsDataset.Tables("Searches").Rows(i).Item("UpperLimit"))) Then Bid = True
+                If Val(CleanPrice(NotBINPrice)) + Val(CleanPrice(Shipping)) > Val(ConvertPrice(Databases.JustDealsDataset.Tables("Searches").Rows(i).Item("UpperLimit"))) Then Skip = True
               End If
             End If
 
@@ -943,22 +942,22 @@ Module modJustDeals
               sellers = Split(Databases.JustDealsDataset.Tables("Searches").Rows(i).Item("ExcludedSellerNames"), ",")
               For j = 0 To UBound(sellers)
                 If Not sellers(j) = "" Then
-                  If sellers(j) = Seller Then Bid = True
+                  If sellers(j) = Seller Then Skip = True
                 End If
               Next
             End If
 
             'Skip Auctions with bad feedback
-            If Bid = False And NewAuctionResultsPage = False Then
+            If Skip = False And MissingFeedback = False Then
               If Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("CheckForMinimumFeedbackRating") = True Then
                 If Val(Feedback) < Val(Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("MinimumFeedbackRating")) Then
-                  Log.StatusLog("Skipping auction #" & ItemNumber & " """ & tempString3 & """ at " & Symbol & BINString & " on Feedback of " & Feedback & " (" & FeedbackPercent & "%)", cLog.colorWarning, -1)
-                  Bid = True
+                  Log.StatusLog("Skipping auction #" & ItemNumber & " """ & Title & """ at " & Symbol & BINString & " on Feedback of " & Feedback & " (" & FeedbackPercent & "%)", cLog.colorWarning, -1)
+                  Skip = True
                   'Create a blank Results entry so this auction won't generate a number of "Skipping auction" events for every search that contains the auction
                   dr3 = Databases.JustDealsDataset.Tables("Results").NewRow()
                   dr3.Item("ItemNumber") = ItemNumber
                   dr3.Item("Location") = Location
-                  dr3.Item("Title") = tempString3
+                  dr3.Item("Title") = Title
                   dr3.Item("Seller") = Seller
                   dr3.Item("Price") = BINString
                   dr3.Item("Shipping") = Shipping
@@ -969,8 +968,8 @@ Module modJustDeals
                   dr3.Item("MissingFromResults") = 0
                   dr3.Item("SearchKey") = Key
                   dr3.Item("URL") = ItemURL
-                  DateFound = GenerateKey()
-                  dr3.Item("Key") = DateFound
+                  NewKey = GenerateKey()
+                  dr3.Item("Key") = NewKey
                   dr3.Item("Shown") = True
                   dr3.Item("Ignore") = True
                   Databases.JustDealsDataset.Tables("Results").Rows.Add(dr3)
@@ -978,16 +977,16 @@ Module modJustDeals
               End If
             End If
 
-            If Bid = False And NewAuctionResultsPage = False Then
+            If Skip = False And MissingFeedback = False Then
               If Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("CheckForMinimumFeedbackPercentage") = True Then
                 If Val(FeedbackPercent) < Val(Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("MinimumFeedbackPercentage")) Then
-                  Log.StatusLog("Skipping auction #" & ItemNumber & " """ & tempString3 & """ at " & Symbol & BINString & " on Feedback of " & Feedback & " (" & FeedbackPercent & "%)", cLog.colorWarning, -1)
-                  Bid = True
+                  Log.StatusLog("Skipping auction #" & ItemNumber & " """ & Title & """ at " & Symbol & BINString & " on Feedback of " & Feedback & " (" & FeedbackPercent & "%)", cLog.colorWarning, -1)
+                  Skip = True
                   'Create a blank Results entry so this auction won't generate a number of "Skipping auction" events for every search that contains the auction
                   dr2 = Databases.JustDealsDataset.Tables("Results").NewRow()
                   dr2.Item("ItemNumber") = ItemNumber
                   dr2.Item("Location") = Location
-                  dr2.Item("Title") = tempString3
+                  dr2.Item("Title") = Title
                   dr2.Item("Seller") = Seller
                   dr2.Item("Price") = BINString
                   dr2.Item("Shipping") = Shipping
@@ -998,8 +997,8 @@ Module modJustDeals
                   dr2.Item("MissingFromResults") = 0
                   dr2.Item("SearchKey") = Key
                   dr2.Item("URL") = ItemURL
-                  DateFound = GenerateKey()
-                  dr2.Item("Key") = DateFound
+                  NewKey = GenerateKey()
+                  dr2.Item("Key") = NewKey
                   dr2.Item("Shown") = True
                   dr2.Item("Ignore") = True
                   Databases.JustDealsDataset.Tables("Results").Rows.Add(dr2)
@@ -1008,7 +1007,7 @@ Module modJustDeals
             End If
 
             'Download Thumbnail
-            If Bid = False Then
+            If Skip = False Then
               If Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("DownloadThumbnails") = True Then
                 If Not LastSearch = "" Then
                   If Not File.Exists(System.AppDomain.CurrentDomain.BaseDirectory & "Auctions\" & ItemNumber & ".jpg") Then
@@ -1028,7 +1027,7 @@ Module modJustDeals
             ReDim Preserve AuctionsFromLastSearch(AuctionsFromLastSearchCount)
             AuctionsFromLastSearch(AuctionsFromLastSearchCount) = ItemNumber
 
-            If Bid = False Then
+            If Skip = False Then
 
               LastSearch = "http://cgi." & GetServer() & "/ws/eBayISAPI.dll?ViewItem&item=" & ItemNumber
 
@@ -1037,22 +1036,22 @@ Module modJustDeals
               ' There are three forms of the message: paid shipping, free shipping ("0.00"), and
               ' unknown shipping.
               If Val(Shipping) > 0 Then
-                StatusMessage = StatusMessage & "Auction #<a href=" & LastSearch & ">" & ItemNumber & "</a> """ & tempString3 & """ at " & Symbol & BINString & " + " & Symbol & Shipping & "<br>"
+                StatusMessage = StatusMessage & "Auction #<a href=" & LastSearch & ">" & ItemNumber & "</a> """ & Title & """ at " & Symbol & BINString & " + " & Symbol & Shipping & "<br>"
               Else
                 If Shipping = "0.00" Then
-                  StatusMessage = StatusMessage & "Auction #<a href=" & LastSearch & ">" & ItemNumber & "</a> """ & tempString3 & """ at " & Symbol & BINString & " + Free Shipping<br>"
+                  StatusMessage = StatusMessage & "Auction #<a href=" & LastSearch & ">" & ItemNumber & "</a> """ & Title & """ at " & Symbol & BINString & " + Free Shipping<br>"
                 Else
-                  StatusMessage = StatusMessage & "Auction #<a href=" & LastSearch & ">" & ItemNumber & "</a> """ & tempString3 & """ at " & Symbol & BINString & "<br>"
+                  StatusMessage = StatusMessage & "Auction #<a href=" & LastSearch & ">" & ItemNumber & "</a> """ & Title & """ at " & Symbol & BINString & "<br>"
                 End If
               End If
 
               If Val(Shipping) > 0 Then
-                Log.StatusLog("Adding auction #" & ItemNumber & " """ & tempString3 & """ at " & Symbol & BINString & " + " & Symbol & Shipping & " ... ok", cLog.colorNormal, -1)
+                Log.StatusLog("Adding auction #" & ItemNumber & " """ & Title & """ at " & Symbol & BINString & " + " & Symbol & Shipping & " ... ok", cLog.colorNormal, -1)
               Else
                 If Shipping = "0.00" Then
-                  Log.StatusLog("Adding auction #" & ItemNumber & " """ & tempString3 & """ at " & Symbol & BINString & " + Free Shipping ... ok", cLog.colorNormal, -1)
+                  Log.StatusLog("Adding auction #" & ItemNumber & " """ & Title & """ at " & Symbol & BINString & " + Free Shipping ... ok", cLog.colorNormal, -1)
                 Else
-                  Log.StatusLog("Adding auction #" & ItemNumber & " """ & tempString3 & """ at " & Symbol & BINString & " ... ok", cLog.colorNormal, -1)
+                  Log.StatusLog("Adding auction #" & ItemNumber & " """ & Title & """ at " & Symbol & BINString & " ... ok", cLog.colorNormal, -1)
                 End If
               End If
 
@@ -1062,7 +1061,7 @@ Module modJustDeals
               dr = Databases.JustDealsDataset.Tables("Results").NewRow()
               dr.Item("ItemNumber") = ItemNumber
               dr.Item("Location") = Location
-              dr.Item("Title") = tempString3
+              dr.Item("Title") = Title
               dr.Item("Price") = BINString
               dr.Item("Seller") = Seller
               dr.Item("Shipping") = Shipping
@@ -1073,22 +1072,22 @@ Module modJustDeals
               dr.Item("MissingFromResults") = 0
               dr.Item("URL") = ItemURL
               dr.Item("SearchKey") = Key
-              DateFound = GenerateKey()
-              dr.Item("Key") = DateFound
+              NewKey = GenerateKey()
+              dr.Item("Key") = NewKey
               dr.Item("Shown") = False
               dr.Item("Ignore") = False
               Databases.JustDealsDataset.Tables("Results").Rows.Add(dr)
               FoundNewResults = True
-              ' SecondsDifference holds the lowest price plus shipping among rows added in this
-              ' run, and 0 means none yet. CheapestString is that row's Key. For example, 10 + 2 =
+              ' CheapestNewPrice holds the lowest price plus shipping among rows added in this
+              ' run, and 0 means none yet. CheapestKey is that row's Key. For example, 10 + 2 =
               ' 12 and then 11 + 0 = 11 makes the second row the cheapest.
-              If SecondsDifference = 0 Then
-                SecondsDifference = Val(CleanPrice(BINString)) + Val(CleanPrice(Shipping))
-                CheapestString = DateFound
+              If CheapestNewPrice = 0 Then
+                CheapestNewPrice = Val(CleanPrice(BINString)) + Val(CleanPrice(Shipping))
+                CheapestKey = NewKey
               Else
-                If Val(CleanPrice(BINString)) + Val(CleanPrice(Shipping)) < SecondsDifference Then
-                  SecondsDifference = Val(CleanPrice(BINString)) + Val(CleanPrice(Shipping))
-                  CheapestString = DateFound
+                If Val(CleanPrice(BINString)) + Val(CleanPrice(Shipping)) < CheapestNewPrice Then
+                  CheapestNewPrice = Val(CleanPrice(BINString)) + Val(CleanPrice(Shipping))
+                  CheapestKey = NewKey
                 End If
               End If
               ' On cancel, Position is pushed to the end of the page so the next item search finds
@@ -1157,12 +1156,12 @@ Module modJustDeals
       i = SeekRecord("Searches", "Key", Key)
       ' j is the Results row of the cheapest new listing. The alert, SMS and e-mail text below
       ' read it.
-      j = SeekRecord("Results", "Key", CheapestString)
+      j = SeekRecord("Results", "Key", CheapestKey)
       Log.StatusLog(TotalResults.ToString & " new auction" & S(TotalResults) & " " & WasWere(TotalResults) & " found.", cLog.colorInformation, -1)
       ' Alerts, sound, auto-buy and messages happen only when at least one new row is Buy It Now.
       ' Otherwise only the count is logged.
       If FoundBIN Then
-        Alerts.ShowAlert(TotalResults.ToString & " new auction" & S(TotalResults) & " under " & """" & ShrinkString(Name, 20) & """" & " " & WasWere(TotalResults) & " found, the lowest auction #" & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("ItemNumber") & " " & Chr(34) & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Title") & Chr(34) & " at " & Format(SecondsDifference, "#.00"), Alerts.alertGreen, 4000)
+        Alerts.ShowAlert(TotalResults.ToString & " new auction" & S(TotalResults) & " under " & """" & ShrinkString(Name, 20) & """" & " " & WasWere(TotalResults) & " found, the lowest auction #" & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("ItemNumber") & " " & Chr(34) & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Title") & Chr(34) & " at " & Format(CheapestNewPrice, "#.00"), Alerts.alertGreen, 4000)
         If Databases.JustDealsDataset.Tables("Searches").Rows(i).Item("NotifySound") = True Then
           If File.Exists(System.AppDomain.CurrentDomain.BaseDirectory & "Sounds\" & Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("NotifySoundFilename")) Then
             PlaySound(System.AppDomain.CurrentDomain.BaseDirectory & "Sounds\" & Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("NotifySoundFilename"))
@@ -1172,13 +1171,13 @@ Module modJustDeals
         End If
 
         ' UseAutoBid is cleared and saved before buying, so a failed purchase or a later run does
-        ' not buy again. It is turned back on only when ReBid is set. PauseInternet holds
+        ' not buy again. It is turned back on only when ReBid is set. AutoBidWon holds
         ' UseBuyItNow's result and is reported as won or failed.
         If Databases.JustDealsDataset.Tables("Searches").Rows(i).Item("UseAutoBid") = True Then
           Databases.JustDealsDataset.Tables("Searches").Rows(i).Item("UseAutoBid") = False : SaveDatabase()
           AutoBid = True
-          If Not CheapestString = "" Then
-            PauseInternet = Ebay.UseBuyItNow(CheapestString, "")
+          If Not CheapestKey = "" Then
+            AutoBidWon = Ebay.UseBuyItNow(CheapestKey, "")
           End If
           If Databases.JustDealsDataset.Tables("Searches").Rows(i).Item("ReBid") = True Then
             Databases.JustDealsDataset.Tables("Searches").Rows(i).Item("UseAutoBid") = True : SaveDatabase()
@@ -1191,17 +1190,17 @@ Module modJustDeals
         If Globals.AutomaticSearch Then
           If Databases.JustDealsDataset.Tables("Searches").Rows(i).Item("NotifySMS") = True Then
             If AutoBid Then
-              If PauseInternet Then
-                AutoBidKey = "JustDeals bid has won #" & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("ItemNumber") & " " & Chr(34) & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Title") & Chr(34) & " for " & Val(Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Price")) + Val(Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Shipping"))
+              If AutoBidWon Then
+                SMSMessage = "JustDeals bid has won #" & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("ItemNumber") & " " & Chr(34) & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Title") & Chr(34) & " for " & Val(Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Price")) + Val(Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Shipping"))
               Else
-                AutoBidKey = "JustDeals bid has failed on #" & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("ItemNumber") & " " & Chr(34) & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Title") & Chr(34) & " for " & Val(Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Price")) + Val(Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Shipping"))
+                SMSMessage = "JustDeals bid has failed on #" & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("ItemNumber") & " " & Chr(34) & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Title") & Chr(34) & " for " & Val(Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Price")) + Val(Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Shipping"))
               End If
             Else
-              AutoBidKey = "JustDeals: #" & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("ItemNumber") & " " & Val(Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Price")) + Val(Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Shipping")) & " " & Chr(34) & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Title") & Chr(34)
+              SMSMessage = "JustDeals: #" & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("ItemNumber") & " " & Val(Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Price")) + Val(Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Shipping")) & " " & Chr(34) & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Title") & Chr(34)
             End If
             If fMain.DisableTextMessagesToolStripMenuItem.Text = "Disable &Text Messages" Then
               sms = New cSMS
-              sms.SendSMS(Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("CellularProvider"), Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("CellularNumber"), Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("CellularEmail"), AutoBidKey)
+              sms.SendSMS(Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("CellularProvider"), Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("CellularNumber"), Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("CellularEmail"), SMSMessage)
             End If
           End If
         End If
@@ -1209,24 +1208,24 @@ Module modJustDeals
         If Globals.AutomaticSearch Then
           If Databases.JustDealsDataset.Tables("Searches").Rows(i).Item("NotifyEmail") = True Then
             StatusMessage = StatusMessage & "<br>" & TotalResults.ToString & " new auction" & S(TotalResults) & " " & WasWere(TotalResults) & " found."
-            NotifyEmailKey = "JustDeals has found new auctions under " & Chr(34) & Name & Chr(34)
+            EmailSubject = "JustDeals has found new auctions under " & Chr(34) & Name & Chr(34)
             If AutoBid Then
-              If PauseInternet Then
-                NotifyEmailKey = "JustDeals has found new auctions under " & Chr(34) & Name & Chr(34) & ", Auto-Bid successful."
+              If AutoBidWon Then
+                EmailSubject = "JustDeals has found new auctions under " & Chr(34) & Name & Chr(34) & ", Auto-Bid successful."
                 StatusMessage = StatusMessage & "<br>An automatic bid has won auction #" & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("ItemNumber") & " " & Chr(34) & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Title") & Chr(34)
               Else
-                NotifyEmailKey = "JustDeals has found new auctions under " & Chr(34) & Name & Chr(34) & ", Auto-Bid failed."
+                EmailSubject = "JustDeals has found new auctions under " & Chr(34) & Name & Chr(34) & ", Auto-Bid failed."
                 StatusMessage = StatusMessage & "<br>An automatic bid has failed on auction #" & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("ItemNumber") & " " & Chr(34) & Databases.JustDealsDataset.Tables("Results").Rows(j).Item("Title") & Chr(34)
               End If
             End If
-            SendMail(Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("EmailAddress"), NotifyEmailKey, StatusMessage)
+            SendMail(Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("EmailAddress"), EmailSubject, StatusMessage)
           End If
         End If
         fMain.lstLog.Refresh()
       End If
     End If
 
-    Log.StatusLog("ok", cLog.colorNormal, z)
+    Log.StatusLog("ok", cLog.colorNormal, LogPosition)
 
     ' This must run after parsing so it compares against this run's item list. It also resets that
     ' list.
