@@ -148,7 +148,6 @@ Module modJustDeals
     Dim Server As String
     Dim HTML As String
     Dim tempString As String
-    Dim tempString2 As String
     Dim Title As String
     Dim CheapestKey As String
     Dim CheapestPrice As Double
@@ -766,9 +765,8 @@ Module modJustDeals
             ' NotBINPrice "12.00". The Price column and the price-limit test for BIN listings read
             ' BINString.
             If Not NotBINPrice = "" And Not BINString = "" Then
-              tempString2 = NotBINPrice
               tempString = BINString
-              BINString = tempString2
+              BINString = NotBINPrice
               NotBINPrice = tempString
             End If
 
