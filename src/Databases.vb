@@ -478,7 +478,7 @@ Module Databases
     End Sub
 
     ''' <summary>
-    ''' WriteSchema embeds the table definitions that ReadSchema restores on the next load. The
+    ''' WriteSchema embeds the table definitions, which OpenDatabase skips on the next load. The
     ''' whole file is rewritten each time; edits made since the last call exist only in memory.
     ''' </summary>
     Public Sub SaveDatabase()
