@@ -13,7 +13,7 @@ Module Ebay
 
         Dim value As Single
 
-        value = CSng(TimeZone.CurrentTimeZone.GetUtcOffset(Now).Hours.ToString)
+        value = TimeZone.CurrentTimeZone.GetUtcOffset(Now).Hours
         If eBayDaylightSavingsTime = True Then value -= -7.0! Else value -= -8.0!
 
         Return value
