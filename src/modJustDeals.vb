@@ -1363,6 +1363,7 @@ Module modJustDeals
                 dr.Item("Seller") = ""
                 dr.Item("ExcludeSellers") = False
                 dr.Item("ExcludedSellerNames") = ""
+                dr.Item("IncludeNormalAuctions") = False
                 dr.Item("PayPal") = False
                 dr.Item("Enabled") = True
                 dr.Item("NotifySound") = Databases.JustDealsDataset.Tables("Settings").Rows(0).Item("DefaultNotifySound")

@@ -39,6 +39,11 @@ Public Class EbayTests
                 AddSavedSearches()
                 AddSavedSearches()
                 Assert.Equal({"Canon EOS 40D", "Nikon D300"}, JustDealsDataset.Tables("Searches").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Keyword"))).ToArray())
+
+                ' An added search runs in the same session.
+                Dim Key As String = JustDealsDataset.Tables("Searches").Rows(SeekRecord("Searches", "Keyword", "Nikon D300"))("Key")
+                SearchNow(Key)
+                Assert.Equal({"110000000005"}, ResultsOf(Key).Select(Function(r) CStr(r("ItemNumber"))).ToArray())
             End Sub)
     End Sub
 
