@@ -5,6 +5,8 @@ Public Class frmMain
 #Region "Start-up and shutdown"
 
     Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' Each run draws its own search and result keys.
+        Randomize()
         ' DefaultSettings reads the default arrays, so they are filled before the file is opened.
         InitializeRegions()
         InitializeLocations()
