@@ -37,7 +37,7 @@ Public Class cLog
         StatusLog = DoStatusLog(text, MyColor, ListIndex)
         blnBusy = False
 
-        fMain.lstLog.Refresh()
+        If Not Loading Then fMain.lstLog.Refresh()
     End Function
 
     Public Function DoStatusLog(ByVal text As String, ByVal MyColor As Integer, Optional ByVal ListIndex As Integer = -1) As Integer
@@ -147,7 +147,7 @@ Public Class cLog
         Reader = System.IO.File.OpenText(System.AppDomain.CurrentDomain.BaseDirectory & "Log.txt")
         Line = Reader.ReadToEnd()
         Reader.Close()
-        iMax = Line.Split(Chr(13)).GetUpperBound(0)
+        iMax = Line.Split(Chr(10)).GetUpperBound(0)
 
         If iMax > 30000 Then
             If System.IO.File.Exists(System.AppDomain.CurrentDomain.BaseDirectory & "Log.tmp") Then
@@ -187,6 +187,7 @@ Public Class cLog
         Reader = System.IO.File.OpenText(System.AppDomain.CurrentDomain.BaseDirectory & "Log.txt")
 
         Loading = True
+        fMain.lstLog.BeginUpdate()
         Do While Reader.Peek() > -1
             Line = Reader.ReadLine()
             PosData = InStr(1, Line, "|")
@@ -201,6 +202,7 @@ Public Class cLog
                 End If
             End If
         Loop
+        fMain.lstLog.EndUpdate()
         Reader.Close()
         Started()
         Loading = False

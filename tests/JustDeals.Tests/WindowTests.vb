@@ -291,6 +291,22 @@ Public Class WindowTests
             End Sub)
     End Sub
 
+    <Fact>
+    Public Sub LoadLogTrimsALogOfLineFeedsToItsLast25000Lines()
+        Fresh()
+        Run(Sub()
+                Try
+                    File.WriteAllText(Folder & "Log.txt", String.Concat(Enumerable.Range(1, 30500).Select(Function(n) "Dec-01 1:00:00 am|Line " & n & "|1" & vbLf)))
+                    Log.LoadLog()
+                    Dim Lines As String() = LogText().Split(ChrW(10))
+                    Assert.Equal(Enumerable.Range(5501, 25000).Select(Function(n) "Line " & n), Lines.Take(25000))
+                    Assert.Equal({"", "JustDeals 2.2.52 has started."}, Lines.Skip(25000))
+                Finally
+                    fMain.ClearLogToolStripMenuItem.PerformClick()
+                End Try
+            End Sub)
+    End Sub
+
     Private Sub AssertHoldsTheLogLines(ByVal Text As String)
         Assert.DoesNotContain("|", Text)
         For Each Item As ListViewItem In fMain.lstLog.Items
